@@ -322,7 +322,9 @@ Public Module DatabaseUtils
 
         Dim irregularFieldNames = New Dictionary(Of String, String) From {
             {"PPpreApprovals", "PreApprovalKey"},
-            {"GroupUsers", "GroupUsersID"}
+            {"GroupUsers", "GroupUsersID"},
+            {"Sounds", "SoundsID"},
+            {"PaymentClass", "PaymentClassID"}
         }
 
         If irregularFieldNames.ContainsKey(tableName) Then Return irregularFieldNames(tableName)

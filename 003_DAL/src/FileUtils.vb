@@ -588,7 +588,7 @@ Public Module FileUtils
         Dim dirs$() = {"DICOM", "Documents", "Images", "Sounds", "SystemImages", "Templates", "Updates"}
 
         ' Test that our required base directories exist and we can access them
-        For Each dir In dirs
+        For Each dir As String In dirs
             Dim dirpath = IO.Path.Combine(path, dir)
             If Not Directory.Exists(dirpath) Then
                 Return $"Missing required directory '{dirpath}'"

@@ -146,7 +146,7 @@ Public Class Appointment
     End Sub
 
     Public Sub AppendNote(ByVal newNote As String)
-        MyAppend(Note, newNote, "; ", 512)
+        Note = MyAppend(Note, newNote, "; ", 512)
     End Sub
 
     Public Enum Statuses

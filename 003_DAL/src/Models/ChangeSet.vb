@@ -70,7 +70,7 @@ Namespace Models
         '''     Save DataTable changes to database
         ''' </summary>
         ''' <param name="tableName">database table name</param>
-        Public Shared Sub SaveDataTableChanges(Of T)(dt As DataTable, tableName As String)
+        Public Shared Sub SaveDataTableChanges(Of T As {ObjectCrud(Of T), New})(dt As DataTable, tableName As String)
 
             Dim changeSets = GetChangedRows(dt)
             For Each changeSet As ChangeSet In changeSets

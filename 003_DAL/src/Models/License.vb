@@ -1,4 +1,4 @@
-Imports SlClient
+Imports DAL.Models.SlClient
 
 Namespace Models
 ''' <summary>

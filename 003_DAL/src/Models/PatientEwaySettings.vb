@@ -103,7 +103,7 @@ Namespace Models
                 Dim result = New PatientEwaySettings(pps)
                 Return result
             Else
-                Dim patient = Patient.GetOneById(patientId)
+                Dim patient = Models.Patient.GetOneById(patientId)
                 Dim result = New PatientEwaySettings()
                 With result
                     .UpdateFromJson(patient.EwaySettings)

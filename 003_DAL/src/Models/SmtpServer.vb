@@ -6,7 +6,7 @@ Namespace Models
 ''' Mail server settings row. GetCurrent picks which row serves each kind of email.
 ''' </summary>
 Public Class SmtpServer
-    Inherits DAL.ObjectCrud(Of SmtpServer)
+    Inherits DAL.Models.ObjectCrud(Of SmtpServer)
 
     Private Const TableName As String = "SmtpServers"
 

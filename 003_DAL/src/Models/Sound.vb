@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Media
 Namespace Models
 Public Class Sound
-    Inherits DAL.ObjectCrud(Of Sound)
+    Inherits DAL.Models.ObjectCrud(Of Sound)
 
     Private Const TableName As String = "Sounds"
 

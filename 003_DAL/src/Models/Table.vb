@@ -5,7 +5,7 @@ Namespace Models
 ''' Treatment table row: its availability, current patient and the process that has claimed it.
 ''' </summary>
 Public Class Table
-    Inherits DAL.ObjectCrud(Of Table)
+    Inherits DAL.Models.ObjectCrud(Of Table)
 
     Private Const TableName As String = "Tables"
 
