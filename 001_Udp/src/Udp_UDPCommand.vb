@@ -110,4 +110,5 @@ Public Enum UDPCommand
     ZtNewTransaction = 17
     TableState = 18
     EmailSmsItem = 19
+    ObjectChanged = 20
 End Enum

@@ -384,7 +384,7 @@ Public Class clsUDP
     Private Function InitialiseSldb() As Boolean
         Dim Success As Boolean = False
         Try
-            DAL.Connection.InitializeUserConnection(DAL.SqlUsers.SlApps.slNet, False)
+            DAL.Connection.InitializeUserConnection(DAL.SqlUsers.SlApps.Udp, False)
             _conSldbConnectionString = DAL.Connection.UserConnectionString
             Success = True
         Catch ex As Exception
