@@ -145,9 +145,9 @@ Public Class Ses
     Public Sub CheckForAndApplyUpdates()
         ' The lock is requested with a 10 minute timespan. If it is not granted, the exception is
         ' thrown before the Try, so a lock held elsewhere is never released here.
-        Dim lckGot As Boolean = Lock.GetLock(DAL.Models.Lock.LockTypes.CheckSes, New TimeSpan(0, 10, 0))
+        Dim lckGot As Boolean = Lock.GetLock(DAL.Models.Lock.LockTypes.SesUpdate, New TimeSpan(0, 10, 0))
         If Not lckGot Then
-            Dim lck As DAL.Models.Lock = DAL.Models.Lock.GetOpenLock(DAL.Models.Lock.LockTypes.CheckSes)
+            Dim lck As DAL.Models.Lock = DAL.Models.Lock.GetOpenLock(DAL.Models.Lock.LockTypes.SesUpdate)
             Throw New Exception(String.Format("Cannot acquire lock. In use on machine '{0}', pid {1}", lck.MachineName, lck.Pid))
         End If
         Try
@@ -187,7 +187,7 @@ Public Class Ses
         Catch ex As Exception
             Config.ReportError("Ses - CheckForAndApplyUpdates", ex, Nothing)
         Finally
-            Lock.ReleaseLock(DAL.Models.Lock.LockTypes.CheckSes)
+            Lock.ReleaseLock(DAL.Models.Lock.LockTypes.SesUpdate)
         End Try
     End Sub
     ''' <summary>

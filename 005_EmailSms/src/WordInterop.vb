@@ -27,7 +27,7 @@ Partial Public Class WordInterop
     Public Sub New()
         ' Every instance uses this same file, so merges running at the same time would
         ' overwrite each other's data.
-        _filenameMergeTxt = Path.Combine(FileUtils.GetSpecialDir(FileUtils.SpecialDir.TempFiles), "Merge.txt")
+        _filenameMergeTxt = Path.Combine(FileUtils.GetSpecialDir(FileUtils.SpecialDir.TempStorage), "Merge.txt")
     End Sub
 
     ''' <summary>
@@ -72,7 +72,7 @@ Partial Public Class WordInterop
             ' The document is first saved to a temp folder under the destination's file name
             ' and only moved there at the end. If the destination already exists, File.Move
             ' throws and the failure comes back through MergeError.
-            Dim tempWordDocumentPath As String = Path.Combine(FileUtils.GetSpecialDir(FileUtils.SpecialDir.TempFiles, {"WordMerge"}), Path.GetFileName(destination))
+            Dim tempWordDocumentPath As String = Path.Combine(FileUtils.GetSpecialDir(FileUtils.SpecialDir.TempStorage, {"WordMerge"}), Path.GetFileName(destination))
 
             'Ensure the template is not read-only
             File.SetAttributes(documentTemplateFilename, FileAttributes.Normal)
@@ -431,7 +431,7 @@ Partial Public Class WordInterop
     Private Sub RemoveQuotes(dt As DataTable)
         If dt.Rows.Count > 0 Then
             For Each dc As DataColumn In dt.Columns
-                If dc.DataType Is Type.GetType("System.String") Then dt.Rows(0).Item(dc.ColumnName) = dt.Rows(0).Item(dc.ColumnName).ToString.Replace("""", "")
+                If dc.DataType Is System.Type.GetType("System.String") Then dt.Rows(0).Item(dc.ColumnName) = dt.Rows(0).Item(dc.ColumnName).ToString.Replace("""", "")
             Next
         End If
     End Sub

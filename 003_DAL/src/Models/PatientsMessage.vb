@@ -39,6 +39,7 @@ Public Class PatientsMessage
         Adjustment
         Arrival
         Departure
+        Patient
     End Enum
     Public Sub SetDeliverAt(da As DeliverAts)
         DeliverAt = da.ToString

@@ -26,6 +26,7 @@ Public Class SmtpServer
     Public Enum EmailTypes
         Marketing
         Transactional
+        Unknown
     End Enum
 
     Public Sub New(drOrId As Object)
