@@ -193,7 +193,7 @@ namespace WcfHarvestServiceLibrary
 
         private void InitConnString()
         {
-            Connection.InitializeUserConnection(SqlUsers.SlApps.DataHarvester, false);
+            Connection.InitializeUserConnection(SqlUsers.SlApps.EmailHarvester, false);
             _connString = Connection.UserConnectionString;
         }
 
@@ -267,7 +267,7 @@ namespace WcfHarvestServiceLibrary
             email.From = Email.FromOptions.Donotreply;
             email.Subject = $"Emails harvested for {systemSettings.PracticeName}";
             email.Body = csv;
-            email.Send(new MailAddress(modCommon.MyEhState.DestinationEmail), SmtpServer.EmailTypes.notifyp0journey, "SendEmailList");
+            email.Send(new MailAddress(modCommon.MyEhState.DestinationEmail), SmtpServer.EmailTypes.Transactional, "SendEmailList");
         }
 
         private void MarkAsHarvested(List<HarvestedEmail> harvestedEmails)
