@@ -1,4 +1,5 @@
 using System;
+using System.Configuration;
 using System.Diagnostics;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Converters;
@@ -17,6 +18,7 @@ namespace Rendavio
 
         private static string GetUri(bool testMode)
         {
+            if (ConfigurationManager.AppSettings["RendavioUrl"] is string url) return url;
             return testMode ? "http://172.16.1.22:3000" : "https://app.rendavio.example";
         }
 
