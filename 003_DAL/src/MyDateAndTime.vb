@@ -103,11 +103,11 @@ Public Module MyDateAndTime
             Dim days = CInt(Math.Round(t.TotalDays Mod 7))
             s = FormatHumanizeTimespan(ts, weeks, "week", days, "day", earlyLate)
         ElseIf t.TotalHours > 24 Then
-            Dim days = CInt(Math.Round(t.TotalDays))
+            Dim days = CInt(Math.Floor(t.TotalDays))
             Dim hours = t.Hours
             s = FormatHumanizeTimespan(ts, days, "day", hours, "hour", earlyLate)
         ElseIf t.TotalMinutes > 60 Then
-            Dim hours = CInt(Math.Round(t.TotalHours))
+            Dim hours = CInt(Math.Floor(t.TotalHours))
             Dim minutes = t.Minutes
             s = FormatHumanizeTimespan(ts, hours, "hour", minutes, "minute", earlyLate)
         Else

@@ -679,3 +679,78 @@ INSERT INTO [dbo].[Days] ([DayID], [Day]) VALUES
     ('0b1f0a01-0000-4000-8000-000000000006', 'Saturday'),
     ('0b1f0a01-0000-4000-8000-000000000007', 'Sunday')
 GO
+
+-- Imaging (006)
+-- The tables of the clinical image viewer (006_Imaging ClinicalImageViewer); it reads and writes Images above.
+
+CREATE TABLE [dbo].[ImageTypes] (
+    [ImageTypeID] [uniqueidentifier] NOT NULL,
+    [Name] [nvarchar](100) NULL,
+    CONSTRAINT [PK_ImageTypes] PRIMARY KEY CLUSTERED ([ImageTypeID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[ImageContrasting] (
+    [ImageContrastID] [uniqueidentifier] NOT NULL,
+    [ImageID] [uniqueidentifier] NOT NULL,
+    [ImageTypeID] [uniqueidentifier] NULL,
+    [StartX] [int] NULL,
+    [StartY] [int] NULL,
+    [EndX] [int] NULL,
+    [EndY] [int] NULL,
+    CONSTRAINT [PK_ImageContrasting] PRIMARY KEY CLUSTERED ([ImageContrastID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[ImageContrastBrightness] (
+    [ImageContrastBrightnessID] [uniqueidentifier] NOT NULL,
+    [ImageID] [uniqueidentifier] NOT NULL,
+    [Contrast] [int] NOT NULL,
+    [Brightness] [int] NOT NULL,
+    CONSTRAINT [PK_ImageContrastBrightness] PRIMARY KEY CLUSTERED ([ImageContrastBrightnessID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[ImageRegistrationPoints] (
+    [ImageRegistrationPointID] [uniqueidentifier] NOT NULL,
+    [ImageID] [uniqueidentifier] NOT NULL,
+    [ImageTypeID] [uniqueidentifier] NULL,
+    [Ordinal] [int] NULL,
+    [Name] [nvarchar](100) NULL,
+    [x] [float] NULL,
+    [y] [float] NULL,
+    [Registered] [bit] NULL,
+    CONSTRAINT [PK_ImageRegistrationPoints] PRIMARY KEY CLUSTERED ([ImageRegistrationPointID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[ImageTypeCalculatedValues] (
+    [ImageTypeCalculatedValueID] [uniqueidentifier] NOT NULL,
+    [ImageTypeID] [uniqueidentifier] NULL,
+    [Name] [nvarchar](100) NULL,
+    [SDPlus] [float] NULL,
+    [SDMinus] [float] NULL,
+    [Optimal] [float] NULL,
+    [Units] [nvarchar](20) NULL,
+    CONSTRAINT [PK_ImageTypeCalculatedValues] PRIMARY KEY CLUSTERED ([ImageTypeCalculatedValueID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[ImageCalculatedValues] (
+    [ImageCalculatedValueID] [uniqueidentifier] NOT NULL,
+    [ImageID] [uniqueidentifier] NOT NULL,
+    [ImageTypeCalculatedValueID] [uniqueidentifier] NULL,
+    [Name] [nvarchar](100) NULL,
+    [Value] [float] NULL,
+    [Available] [bit] NULL,
+    CONSTRAINT [PK_ImageCalculatedValues] PRIMARY KEY CLUSTERED ([ImageCalculatedValueID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[PatientsDisplayImageTypes] (
+    [PatientsDisplayImageTypeID] [uniqueidentifier] NOT NULL,
+    [PatientID] [uniqueidentifier] NULL,
+    [ImageTypeID] [uniqueidentifier] NULL,
+    CONSTRAINT [PK_PatientsDisplayImageTypes] PRIMARY KEY CLUSTERED ([PatientsDisplayImageTypeID] ASC)
+)
+GO

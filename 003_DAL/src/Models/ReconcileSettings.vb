@@ -13,7 +13,7 @@ Public Class ReconcileSettings
         End If
 
         Try
-            Return JsonConvert.DeserializeObject(Of ReconcileSettings)(json)
+            Return JsonConvert.DeserializeObject(Of ReconcileSettings)(json, New JsonSerializerSettings With {.ObjectCreationHandling = ObjectCreationHandling.Replace})
         Catch
             Return New ReconcileSettings()
         End Try
@@ -57,7 +57,7 @@ Public Class ReconcileSettings
         'compare weekly
         For i = 0 To 6
             Dim day = Me.Schedule.First(Function(si1) si1.DayNumber = i)
-
+            If Not day.Include Then Continue For
             NextDate = day.Date(lastDate, TimeZone)
             If NextDate > lastDate Then Return NextDate
         Next
@@ -65,7 +65,7 @@ Public Class ReconcileSettings
         Dim nextWeek = NextDate.AddDays(7)
         For i = 0 To 6
             Dim day = Me.Schedule.First(Function(si1) si1.DayNumber = i)
-
+            If Not day.Include Then Continue For
             NextDate = day.Date(nextWeek, TimeZone)
             If NextDate > lastDate Then Return NextDate
         Next
@@ -100,7 +100,7 @@ Public Class ReconcileSettings
 
         Public Function [Date](dateInWeek As Date, timeZone As String) As Date
             Dim fromTz = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(dateInWeek, timeZone)
-            Dim dateInWeekStart = fromTz.AddDays(-fromTz.DayOfWeek)
+            Dim dateInWeekStart = fromTz.Date.AddDays(-fromTz.DayOfWeek)
             Dim minute = (Me.Time - Me.Time.Date).TotalMinutes
             Dim newDate = dateInWeekStart.AddDays(Me.DayNumber).AddMinutes(minute)
             Dim toLocal = TimeZoneInfo.ConvertTime(newDate, TimeZoneInfo.Local)
