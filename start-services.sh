@@ -1,0 +1,61 @@
+#!/usr/bin/env bash
+# Starts what the suite's programs and tests need, each only if it is not already running, all on 127.0.0.1:
+# MariaDB (own data folder in .run/), the SQL Server stand-in (stubs/SqlServerStandIn, TDS on 1433; it makes database
+# Ixmenex and applies 003_DAL/src/Schema.sql to it while it has no tables), the SMTP server and the HTTP stand-ins.
+# Run data and logs go to $RUN (default .run/, gitignored). Running it again changes nothing that already runs.
+set -euo pipefail
+cd "$(dirname "$0")"
+ROOT=$PWD RUN=${RUN:-$PWD/.run}
+mkdir -p "$RUN"
+listening() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
+wait_port() { for _ in $(seq 1 60); do listening "$1" && return 0; sleep 1; done; echo "$2 did not start on port $1, see $RUN" >&2; exit 1; }
+
+# MariaDB: port 3307 (not the default, to keep clear of a system MariaDB), MSSQL mode, case-insensitive table names.
+DB_PORT=3307
+if ! listening $DB_PORT; then
+  if [ ! -d "$RUN/mariadb/mysql" ]; then
+    mariadb-install-db --no-defaults --datadir="$RUN/mariadb" --user=root --auth-root-authentication-method=normal \
+      --skip-test-db --lower-case-table-names=1 > "$RUN/mariadb-install.log" 2>&1
+  fi
+  nohup mariadbd --no-defaults --datadir="$RUN/mariadb" --socket="$RUN/mariadb.sock" --pid-file="$RUN/mariadb.pid" \
+    --bind-address=127.0.0.1 --port=$DB_PORT --user=root --skip-name-resolve --sql-mode=MSSQL --lower-case-table-names=1 \
+    --transaction-isolation=READ-COMMITTED \
+    --character-set-server=utf8mb4 --collation-server=utf8mb4_general_ci --max-allowed-packet=256M \
+    --log-error="$RUN/mariadb.err" > /dev/null 2>&1 &
+  wait_port $DB_PORT MariaDB
+fi
+
+# SQL Server stand-in on 1433, built when its sources are newer than its exe.
+SS=stubs/SqlServerStandIn SS_EXE=stubs/SqlServerStandIn/bin/Debug/net48/SqlServerStandIn.exe
+SS_ARGS=(--mysql "Server=127.0.0.1;Port=$DB_PORT;User ID=root")
+if [ ! -f $SS_EXE ] || { ! listening 1433 && [ -n "$(find $SS -name '*.cs' -newer $SS_EXE)" ]; }; then
+  dotnet build $SS > "$RUN/sqlserver-standin-build.log" 2>&1 || { grep -E ' error ' "$RUN/sqlserver-standin-build.log" >&2; exit 1; }
+fi
+if ! listening 1433; then
+  nohup mono $SS_EXE "${SS_ARGS[@]}" --port 1433 > "$RUN/sqlserver-standin.log" 2>&1 &
+  wait_port 1433 "SQL Server stand-in"
+fi
+# Database Ixmenex: made if missing; while it has no tables, 003_DAL/src/Schema.sql is applied through the stand-in's
+# translator. To apply a changed schema: mariadb -h127.0.0.1 -P3307 -uroot -e 'DROP DATABASE Ixmenex', then run this again.
+mono $SS_EXE "${SS_ARGS[@]}" --create-db Ixmenex --apply "$ROOT/003_DAL/src/Schema.sql"
+
+# SMTP server: Debian's python3-aiosmtpd, so Debian's python3 (not one earlier on PATH); prints received mail to its log.
+if ! listening 2525; then
+  nohup /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 > "$RUN/smtp.log" 2>&1 &
+  wait_port 2525 "SMTP server"
+fi
+
+# Rendavio API stand-in on 8087, key demo-key (user "Demo User"); what it receives goes to $RUN/rendavio-received.log.
+RV=stubs/RendavioStandIn RV_EXE=stubs/RendavioStandIn/bin/Debug/net48/RendavioStandIn.exe
+if ! listening 8087; then
+  if [ ! -f $RV_EXE ] || [ -n "$(find $RV -name '*.cs' -newer $RV_EXE)" ]; then
+    dotnet build $RV > "$RUN/rendavio-standin-build.log" 2>&1 || { grep -E 'error' "$RUN/rendavio-standin-build.log" >&2; exit 1; }
+  fi
+  nohup mono $RV_EXE --port 8087 --key "demo-key=Demo User" --log "$RUN/rendavio-received.log" > "$RUN/rendavio-standin.log" 2>&1 &
+  wait_port 8087 "Rendavio stand-in"
+fi
+
+# HOOK: SES notification queue HTTP stand-in goes here.
+
+# The data storage folder that the SystemSettings row names, with the subfolders the suite checks.
+for d in DICOM Documents Images Sounds SystemImages Templates Updates; do mkdir -p "/tmp/IxmenexData/$d"; done
