@@ -135,7 +135,10 @@ Public Class clsUDP
         For attempt As Integer = 0 To 50
             _myPort = StartPort + attempt
             Try
-                _udpReceiveClient = New System.Net.Sockets.UdpClient(_myPort)
+                ' Mono marks every socket reusable, which would let two instances share a port.
+                _udpReceiveClient = New System.Net.Sockets.UdpClient()
+                _udpReceiveClient.Client.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReuseAddress, False)
+                _udpReceiveClient.Client.Bind(New Net.IPEndPoint(Net.IPAddress.Any, _myPort))
                 success = True
             Catch ex As Exception
                 If Not ex.Message.Contains("Only one usage of each socket address") Then LogExToFile("InitPort", ex, {$"port {_myPort}"})
