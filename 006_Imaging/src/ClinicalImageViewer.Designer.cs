@@ -457,7 +457,8 @@ namespace Imaging
 
             if (dsLocal.Tables["ImageEditing"] is null)
             {
-                dsLocal.ReadXml(System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), @"Ixmenex\Workstation\LocalSettings.xml"));
+                dsLocal.Tables.Add("ImageEditing").Columns.Add("ImageEditingProgram");
+                dsLocal.Tables["ImageEditing"].Rows.Add(DAL.LocalSettings.GetWorkstationSettings().ImageEditingProgram ?? "");
                 dsLocal.AcceptChanges();
             }
         }
