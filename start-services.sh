@@ -55,7 +55,15 @@ if ! listening 8087; then
   wait_port 8087 "Rendavio stand-in"
 fi
 
-# HOOK: SES notification queue HTTP stand-in goes here.
+# SES notification queue stand-in on 8088; it serves the queue in $RUN/ses-queue.json (runs write items there; missing = empty).
+SE=stubs/SesStandIn SE_EXE=stubs/SesStandIn/bin/Debug/net48/SesStandIn.exe
+if ! listening 8088; then
+  if [ ! -f $SE_EXE ] || [ -n "$(find $SE -name '*.cs' -newer $SE_EXE)" ]; then
+    dotnet build $SE > "$RUN/ses-standin-build.log" 2>&1 || { grep -E 'error' "$RUN/ses-standin-build.log" >&2; exit 1; }
+  fi
+  nohup mono $SE_EXE --port 8088 --queue "$RUN/ses-queue.json" > "$RUN/ses-standin.log" 2>&1 &
+  wait_port 8088 "SES stand-in"
+fi
 
 # The data storage folder that the SystemSettings row names, with the subfolders the suite checks.
 for d in DICOM Documents Images Sounds SystemImages Templates Updates; do mkdir -p "/tmp/IxmenexData/$d"; done

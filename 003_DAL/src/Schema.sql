@@ -15,6 +15,7 @@ CREATE TABLE [dbo].[Arrivals] (
     [ArrivalTime] [datetime] NULL,
     [PatientID] [uniqueidentifier] NULL,
     [PatientsAppointmentID] [uniqueidentifier] NULL,
+    [Unloaded] [bit] NULL,
     CONSTRAINT [PK_Arrivals] PRIMARY KEY CLUSTERED ([ArrivalID] ASC)
 )
 GO
@@ -309,6 +310,14 @@ CREATE TABLE [dbo].[Parents] (
     [MobilePhone] [nvarchar](max) NULL,
     [StatementEmail] [nvarchar](max) NULL,
     [StatementsByEmail] [bit] NULL,
+    [Address1] [nvarchar](100) NULL,
+    [Address2] [nvarchar](100) NULL,
+    [Suburb] [nvarchar](50) NULL,
+    [State] [nvarchar](20) NULL,
+    [Postcode] [nvarchar](10) NULL,
+    [Country] [nvarchar](50) NULL,
+    [HomeFax] [nvarchar](50) NULL,
+    [HomePhone] [nvarchar](50) NULL,
     CONSTRAINT [PK_Parents] PRIMARY KEY CLUSTERED ([ParentID] ASC)
 )
 GO
@@ -353,6 +362,13 @@ CREATE TABLE [dbo].[Patients] (
     [ParentID] [uniqueidentifier] NULL,
     [RendavioClientId] [nvarchar](max) NULL,
     [StripeSettings] [nvarchar](max) NULL,
+    [Title] [nvarchar](50) NULL,
+    [ReadablePatientID] [int] NULL,
+    [WorkPhone] [nvarchar](50) NULL,
+    [MedicareNumber] [nvarchar](20) NULL,
+    [MedicareOrdinal] [nvarchar](5) NULL,
+    [MedicareExpiry] [nvarchar](10) NULL,
+    [PreferredDoctorID] [uniqueidentifier] NULL,
     CONSTRAINT [PK_Patients] PRIMARY KEY CLUSTERED ([PatientID] ASC)
 )
 GO
@@ -752,5 +768,79 @@ CREATE TABLE [dbo].[PatientsDisplayImageTypes] (
     [PatientID] [uniqueidentifier] NULL,
     [ImageTypeID] [uniqueidentifier] NULL,
     CONSTRAINT [PK_PatientsDisplayImageTypes] PRIMARY KEY CLUSTERED ([PatientsDisplayImageTypeID] ASC)
+)
+GO
+
+-- EmailSms (005): what WordInterop's merge and DictionaryParser read.
+CREATE TABLE [dbo].[PatientsExams] (
+    [PatientsExamID] [uniqueidentifier] NOT NULL,
+    [PatientID] [uniqueidentifier] NOT NULL,
+    [UserID] [uniqueidentifier] NULL,
+    [Date] [datetime] NULL,
+    [LiftUsed] [nvarchar](50) NULL,
+    [LiftSide] [nvarchar](50) NULL,
+    [NotesExam] [nvarchar](max) NULL,
+    [NotesDoctor] [nvarchar](max) NULL,
+    [NotesPatient] [nvarchar](max) NULL,
+    [Diagnosis] [nvarchar](max) NULL,
+    [CoMorbities] [nvarchar](max) NULL,
+    [GoalsOfCare] [nvarchar](max) NULL,
+    [ManagementPlan] [nvarchar](max) NULL,
+    [Prognosis] [nvarchar](max) NULL,
+    [xrRequestDate] [datetime] NULL,
+    [xrRequestingDr] [nvarchar](100) NULL,
+    [xrIndication1] [nvarchar](200) NULL,
+    [xrIndication2] [nvarchar](200) NULL,
+    [xrIndication3] [nvarchar](200) NULL,
+    [xrStudy1] [nvarchar](200) NULL,
+    [xrStudy2] [nvarchar](200) NULL,
+    [xrStudy3] [nvarchar](200) NULL,
+    [xrNumImages] [int] NULL,
+    CONSTRAINT [PK_PatientsExams] PRIMARY KEY CLUSTERED ([PatientsExamID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[Practices] (
+    [PracticeID] [uniqueidentifier] NOT NULL,
+    [PracticeName] [nvarchar](100) NULL,
+    [Address1] [nvarchar](100) NULL,
+    [Address2] [nvarchar](100) NULL,
+    [Suburb] [nvarchar](50) NULL,
+    [Postcode] [nvarchar](10) NULL,
+    [State] [nvarchar](20) NULL,
+    [Country] [nvarchar](50) NULL,
+    [Telephone] [nvarchar](50) NULL,
+    [Fax] [nvarchar](50) NULL,
+    [EMail] [nvarchar](100) NULL,
+    [Notes] [nvarchar](max) NULL,
+    CONSTRAINT [PK_Practices] PRIMARY KEY CLUSTERED ([PracticeID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[Practitioners] (
+    [PractitionerID] [uniqueidentifier] NOT NULL,
+    [PracticeID] [uniqueidentifier] NULL,
+    [Title] [nvarchar](20) NULL,
+    [GivenName] [nvarchar](50) NULL,
+    [FamilyName] [nvarchar](50) NULL,
+    [Email] [nvarchar](100) NULL,
+    [Notes] [nvarchar](max) NULL,
+    CONSTRAINT [PK_Practitioners] PRIMARY KEY CLUSTERED ([PractitionerID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[Dictionaries] (
+    [DictionaryID] [uniqueidentifier] NOT NULL,
+    [Name] [nvarchar](100) NOT NULL,
+    CONSTRAINT [PK_Dictionaries] PRIMARY KEY CLUSTERED ([DictionaryID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[DictionaryHeadings] (
+    [DictionaryHeadingID] [uniqueidentifier] NOT NULL,
+    [DictionaryID] [uniqueidentifier] NOT NULL,
+    [ShortCode] [nvarchar](50) NOT NULL,
+    [DictionaryHeading] [nvarchar](200) NOT NULL,
+    CONSTRAINT [PK_DictionaryHeadings] PRIMARY KEY CLUSTERED ([DictionaryHeadingID] ASC)
 )
 GO

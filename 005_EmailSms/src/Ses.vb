@@ -132,9 +132,9 @@ Public Class Ses
     ''' The "{0}" is inserted literally, so the result is itself a format string, ".../ses/{0}",
     ''' which is filled with the practice id later.
     ''' </summary>
+    Private Shared ReadOnly UrlRoot As String = If(Configuration.ConfigurationManager.AppSettings("SesUrlRoot"), "https://notifications.example")
     Private Shared ReadOnly UrlGetList As String = String.Format("{0}/ses/{1}", UrlRoot, "{0}")
     Private Shared ReadOnly UrlDeleteItem As String = String.Format("{0}/ses/{1}/{2}", UrlRoot, "{0}", "{1}")
-    Private Const UrlRoot As String = "https://notifications.example"
     Private WithEvents _progressReporter As Progress.Reporter
 #End Region 'Declarations
 

@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 
 Imports DAL
 
-Imports BarcodeLib
+Imports Barcode = BarcodeLib.Barcode
 
 Partial Public Class WordInterop
 
@@ -226,7 +226,7 @@ Partial Public Class WordInterop
         Using b As New Barcode
             'Rotate the barcode
             b.RotateFlipType = Drawing.RotateFlipType.Rotate90FlipNone
-            Return b.Encode(TYPE.EAN13, docIdString, 200, 67)
+            Return b.Encode(BarcodeLib.TYPE.EAN13, docIdString, 200, 67)
         End Using
     End Function
 
@@ -431,7 +431,7 @@ Partial Public Class WordInterop
     Private Sub RemoveQuotes(dt As DataTable)
         If dt.Rows.Count > 0 Then
             For Each dc As DataColumn In dt.Columns
-                If dc.DataType Is System.Type.GetType("System.String") Then dt.Rows(0).Item(dc.ColumnName) = dt.Rows(0).Item(dc.ColumnName).ToString.Replace("""", "")
+                If dc.DataType Is Type.GetType("System.String") Then dt.Rows(0).Item(dc.ColumnName) = dt.Rows(0).Item(dc.ColumnName).ToString.Replace("""", "")
             Next
         End If
     End Sub
