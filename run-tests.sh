@@ -8,4 +8,4 @@ dotnet build Suite.sln -nologo -clp:ErrorsOnly
 exec unshare --net --pid --fork --mount-proc bash -c '
   ip link set lo up
   RUN=$PWD/.run/test bash start-services.sh
-  MONO_IOMAP=all xvfb-run -a dotnet test Suite.sln --no-build "$@"' run-tests "$@"
+  MONO_IOMAP=all xvfb-run -a dotnet test Suite.sln --no-build -m:1 "$@"' run-tests "$@"

@@ -45,6 +45,7 @@ namespace WcfHarvestServiceLibrary
             try
             {
                 SetAsProcessing();
+                if (!Clean.IsValidEmail(newEhState.DestinationEmail)) throw new Exception("Invalid destination email");
                 var myEhState = modCommon.MyEhState;
                 switch (newEhState.CheckInterval)
                 {
@@ -63,7 +64,6 @@ namespace WcfHarvestServiceLibrary
 
                 myEhState.NextCheckDate = newEhState.NextCheckDate;
 
-                if (!Clean.IsValidEmail(newEhState.DestinationEmail)) throw new Exception("Invalid destination email");
                 myEhState.DestinationEmail = newEhState.DestinationEmail;
                 myEhState.Status = "State saved";
                 SaveEhState();

@@ -233,7 +233,6 @@ Namespace Models
             Dim pickupDir As String = Path.Combine(FileUtils.GetSpecialDir(FileUtils.SpecialDir.TempStorage, Guid.NewGuid().ToString()))
             Using client As New SmtpClient()
                 With client
-                    .UseDefaultCredentials = True
                     .DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory
                     .PickupDirectoryLocation = pickupDir
                     .Send(mm)

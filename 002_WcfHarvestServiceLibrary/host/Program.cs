@@ -1,0 +1,27 @@
+using System;
+using System.Configuration;
+using System.ServiceModel;
+using Mono.Unix;
+using Mono.Unix.Native;
+using WcfHarvestServiceLibrary;
+
+/// <summary>
+/// Hosts EmailHarvestService (BasicHttpBinding) on the address in appSettings HarvestServiceAddress, or the one given
+/// as the first argument, until Ctrl+C or SIGTERM; then lets a harvest in progress finish.
+/// </summary>
+static class Program
+{
+    static void Main(string[] args)
+    {
+        var address = new Uri(args.Length > 0 ? args[0] : ConfigurationManager.AppSettings["HarvestServiceAddress"]);
+        var main = new MainCode();
+        main.LoadEhState();
+        var host = new ServiceHost(typeof(EmailHarvestService), address);
+        host.AddServiceEndpoint(typeof(IEmailHarvestService), new BasicHttpBinding(), "");
+        host.Open();
+        Console.WriteLine($"EmailHarvestService listening on {address}");
+        UnixSignal.WaitAny(new[] { new UnixSignal(Signum.SIGINT), new UnixSignal(Signum.SIGTERM) });
+        host.Close();
+        main.WindItUp();
+    }
+}
