@@ -16,6 +16,7 @@ CREATE TABLE [dbo].[Arrivals] (
     [PatientID] [uniqueidentifier] NULL,
     [PatientsAppointmentID] [uniqueidentifier] NULL,
     [Unloaded] [bit] NULL,
+    [UnloadedTime] [datetime] NULL,
     CONSTRAINT [PK_Arrivals] PRIMARY KEY CLUSTERED ([ArrivalID] ASC)
 )
 GO

@@ -104,7 +104,7 @@ namespace SqlServerStandIn
             if (first == "COMMIT" || first == "ROLLBACK") return first;
             s = R(s, @"(\[dbo\]|\bdbo)\.", "");
             s = R(s, @"\bWITH\s*\(\s*(PAD_INDEX|STATISTICS_NORECOMPUTE|IGNORE_DUP_KEY|ALLOW_\w+|FILLFACTOR|DATA_COMPRESSION|NOLOCK|ROWLOCK|UPDLOCK|HOLDLOCK|READPAST)\b[^()]*\)", "");
-            s = R(s, @"(?<![\[\w""])\b(IGNORE|INTERVAL)\b(?![\]""])", "[$1]"); // column names that MariaDB reserves
+            s = R(s, @"(?<![\[\w""@])\b(IGNORE|INTERVAL)\b(?![\]""])", "[$1]"); // column names that MariaDB reserves
             if (first == "CREATE" || first == "ALTER")
             {
                 s = R(s, @"\b(NON)?CLUSTERED\b|\b(TEXTIMAGE_ON|ON)\s+\[PRIMARY\]|\bCONSTRAINT\s+\S+\s+(?=DEFAULT\b)", "");

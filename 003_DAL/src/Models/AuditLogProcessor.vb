@@ -179,7 +179,7 @@ Namespace Models
                     Return New List(Of AuditLogDetail)
             End Select
         End Function
-        Private Function GetAlds(Of T)(ByVal auditEntry As AuditLogEntry) As List(Of AuditLogDetail)
+        Private Function GetAlds(Of T As {ObjectCrud(Of T), New})(ByVal auditEntry As AuditLogEntry) As List(Of AuditLogDetail)
             ' A missing snapshot leaves the typed instance as Nothing, and GenerateAlds treats
             ' that as absent.
             Dim inserted As T = If(auditEntry.Inserted Is Nothing, Nothing, NewOfType(Of T)(auditEntry.Inserted))
@@ -187,7 +187,7 @@ Namespace Models
             Dim colAlds As List(Of AuditLogDetail) = GenerateAlds(auditEntry, deleted, inserted)
             Return colAlds
         End Function
-        Private Function GenerateAlds(ByVal auditEntry As AuditLogEntry, ByVal deleted As Object, ByVal inserted As Object) As List(Of AuditLogDetail)
+        Private Function GenerateAlds(Of T As {ObjectCrud(Of T), New})(ByVal auditEntry As AuditLogEntry, ByVal deleted As T, ByVal inserted As T) As List(Of AuditLogDetail)
             ' Matched exactly, so only upper-case change types are recognised. Any other value
             ' returns Nothing.
             Select Case CStr(auditEntry.ChangeType)
@@ -199,11 +199,11 @@ Namespace Models
                     End If
                 Case "INSERT"
                     If inserted IsNot Nothing Then
-                        Return inserted.GetAuditLogDetails(auditEntry.AuditLogID, ObjectCrud(Of SystemSettings).AuditTypes.Create)
+                        Return inserted.GetAuditLogDetails(auditEntry.AuditLogID, ObjectCrud(Of T).AuditTypes.Create)
                     End If
                 Case "DELETE"
                     If deleted IsNot Nothing Then
-                        Return deleted.GetAuditLogDetails(auditEntry.AuditLogID, ObjectCrud(Of SystemSettings).AuditTypes.Delete)
+                        Return deleted.GetAuditLogDetails(auditEntry.AuditLogID, ObjectCrud(Of T).AuditTypes.Delete)
                     End If
                 Case Else
                     Return Nothing
