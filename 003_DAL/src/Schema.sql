@@ -845,3 +845,11 @@ CREATE TABLE [dbo].[DictionaryHeadings] (
     CONSTRAINT [PK_DictionaryHeadings] PRIMARY KEY CLUSTERED ([DictionaryHeadingID] ASC)
 )
 GO
+
+CREATE TABLE [dbo].[MedicareItems] (
+    [MedicareItemID] [uniqueidentifier] NOT NULL,
+    [ItemNo] [nvarchar](20) NULL,
+    [Description] [nvarchar](max) NULL,
+    CONSTRAINT [PK_MedicareItems] PRIMARY KEY CLUSTERED ([MedicareItemID] ASC)
+)
+GO

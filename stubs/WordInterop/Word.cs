@@ -164,7 +164,7 @@ namespace Microsoft.Office.Interop.Word
         {
             bool link = Arg(linkToFile, false), embed = !link || Arg(saveWithDocument, false);
             float w, h;
-            using (var img = System.Drawing.Image.FromFile(file)) { w = img.Width * 72f / Dpi(img.HorizontalResolution); h = img.Height * 72f / Dpi(img.VerticalResolution); }
+            using (var s = File.OpenRead(file)) using (var img = System.Drawing.Image.FromStream(s)) { w = img.Width * 72f / Dpi(img.HorizontalResolution); h = img.Height * 72f / Dpi(img.VerticalResolution); }
             long cx = (long)(Arg(width, w) * 12700), cy = (long)(Arg(height, h) * 12700), x = (long)(Arg(left, 0f) * 12700), y = (long)(Arg(top, 0f) * 12700);
             var blip = (embed ? $" r:embed=\"{AddImage(file)}\"" : "") + (link ? $" r:link=\"{AddRelationship("file:///" + file, true)}\"" : "");
             var id = Xml("word/document.xml").Descendants(WP + "docPr").Select(d => (int)d.Attribute("id")).DefaultIfEmpty(0).Max() + 1;
@@ -251,9 +251,16 @@ namespace Microsoft.Office.Interop.Word
             _Document.ReplaceFields(_doc.Body, (code, rPr) =>
             {
                 var file = _Document.FieldArgument(code, "INCLUDEPICTURE");
-                return file != null && File.Exists(file) ? _doc.Picture(file, true, false, false) : null;
+                return file != null && CanOpen(file) ? _doc.Picture(file, true, false, false) : null;
             });
             return 0;
+        }
+
+        // Not File.Exists: under Mono's MONO_IOMAP=all a Windows path (C:\MergeImages\x.jpg) is mapped when a file is opened, not by File.Exists.
+        static bool CanOpen(string file)
+        {
+            try { File.OpenRead(file).Dispose(); return true; }
+            catch (Exception) { return false; }
         }
     }
 
