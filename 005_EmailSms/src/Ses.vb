@@ -148,7 +148,7 @@ Public Class Ses
         Dim lckGot As Boolean = Lock.GetLock(DAL.Models.Lock.LockTypes.SesUpdate, New TimeSpan(0, 10, 0))
         If Not lckGot Then
             ' The lock in use (GetOpenLock finds only an expired one, so it gave Nothing here).
-            Dim lck As New DAL.Models.Lock(DatabaseUtils.GetDataRow($"SELECT * FROM Locks WHERE Name = '{DAL.Models.Lock.LockTypes.SesUpdate}'"))
+            Dim lck As DAL.Models.Lock = Lists(Of DAL.Models.Lock).GetOne("Locks", $"Name = '{DAL.Models.Lock.LockTypes.SesUpdate}'")
             Throw New Exception(String.Format("Cannot acquire lock. In use on machine '{0}', pid {1}", lck.MachineName, lck.Pid))
         End If
         Try

@@ -73,6 +73,8 @@ Public Class Services
              SmtpId, smtpPort, ClosedSmtpId, FreePort())
         Exec("UPDATE SystemSettings SET DataStoragePath = @p0, PracticeID = @p1, SmtpServerID = @p2, SmtpServerTransID = @p2, RendavioApiKey = 'es-key', SMSSignature = 'Ixmenex'",
              Data, PracticeId, SmtpId)
+        ' The peer reads the tests' database from a copy of this assembly's config (its own build writes a plain one).
+        File.Copy(Path.Combine(Dir, "EmailSms.Tests.dll.config"), Path.Combine(Dir, "Peer.exe.config"), True)
         Peer = New PeerProcess()
         ' This process only sends; its first look-up of the instances comes after the peer registered. Once Udp parses a
         ' received command with System.Web, Mono's test host reads no more appSettings (xunit/xunit#728), which Ses and
