@@ -328,14 +328,15 @@ CREATE TABLE [dbo].[PatientDocuments] (
     [Date] [datetime] NULL,
     [Deliver] [bit] NULL,
     [Delivered] [bit] NULL,
-    [DocID] [bigint] NULL,
+    [DocID] [bigint] IDENTITY(1,1) NOT NULL,
     [IncludeInReport] [bit] NULL,
     [Name] [nvarchar](max) NULL,
     [OldSystemId] [nvarchar](max) NULL,
     [PatientID] [uniqueidentifier] NULL,
     [Reviewed] [bit] NULL,
     [Type] [nvarchar](max) NULL,
-    CONSTRAINT [PK_PatientDocuments] PRIMARY KEY CLUSTERED ([PatientDocumentID] ASC)
+    CONSTRAINT [PK_PatientDocuments] PRIMARY KEY CLUSTERED ([PatientDocumentID] ASC),
+    CONSTRAINT [UQ_PatientDocuments_DocID] UNIQUE ([DocID])
 )
 GO
 

@@ -91,6 +91,8 @@ Public Class DocumentTests
 
         Assert.Equal({"Letter .docx", "Leaflet .txt"}, docs.Select(Function(d) $"{d.Name} {d.Type}"))
         Assert.Equal(2, PatientDocument.GetList($"PatientID = '{patientId}'").Count)
+        ' Each document has its own DocID from the database, and so its own barcode.
+        Assert.NotEqual(docs(0).DocID, docs(1).DocID)
         ' The barcode (EAN-13 drawn 200 x 67, turned upright) and the rendered image, linked by the merge, then embedded.
         Assert.Equal({"Ann Lee", "Diagnosis: Low back pain; Headache; sprain", "By Sam", "", ".png 67 x 200", ".jpg 30 x 20"}, ReadDocx(docs(0).GetFileName()))
         Assert.Equal("Stretch daily", File.ReadAllText(docs(1).GetFileName()))
