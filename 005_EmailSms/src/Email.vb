@@ -36,12 +36,11 @@ Public Class Email
                 item.SetStatus(EmailSmsItemState.Statuses.Sent, $"Sent via {server.ServerName}")
             Catch ex As Exception
                 item.SetStatus(EmailSmsItemState.Statuses.Error, ex.Message)
+                Throw
+            Finally
                 item.Save()
                 NotifyEsiChanges(item)
-                Throw
             End Try
-            item.Save()
-            NotifyEsiChanges(item)
             Return item
         End Using
     End Function
