@@ -9,6 +9,13 @@ ROOT=$PWD RUN=${RUN:-$PWD/.run}
 mkdir -p "$RUN"
 listening() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
 wait_port() { for _ in $(seq 1 60); do listening "$1" && return 0; sleep 1; done; echo "$2 did not start on port $1, see $RUN" >&2; exit 1; }
+# Builds stubs/NAME when its exe is missing or older than its sources.
+build_standin() {
+  local exe=stubs/$1/bin/Debug/net48/$1.exe
+  if [ ! -f $exe ] || [ -n "$(find stubs/$1 -name '*.cs' -newer $exe)" ]; then
+    dotnet build stubs/$1 > "$RUN/$1-build.log" 2>&1 || { grep -E ' error ' "$RUN/$1-build.log" >&2; exit 1; }
+  fi
+}
 
 # MariaDB: port 3307 (not the default, to keep clear of a system MariaDB), MSSQL mode, case-insensitive table names.
 DB_PORT=3307
@@ -26,11 +33,9 @@ if ! listening $DB_PORT; then
 fi
 
 # SQL Server stand-in on 1433, built when its sources are newer than its exe.
-SS=stubs/SqlServerStandIn SS_EXE=stubs/SqlServerStandIn/bin/Debug/net48/SqlServerStandIn.exe
+SS_EXE=stubs/SqlServerStandIn/bin/Debug/net48/SqlServerStandIn.exe
 SS_ARGS=(--mysql "Server=127.0.0.1;Port=$DB_PORT;User ID=root")
-if [ ! -f $SS_EXE ] || { ! listening 1433 && [ -n "$(find $SS -name '*.cs' -newer $SS_EXE)" ]; }; then
-  dotnet build $SS > "$RUN/sqlserver-standin-build.log" 2>&1 || { grep -E ' error ' "$RUN/sqlserver-standin-build.log" >&2; exit 1; }
-fi
+[ -f $SS_EXE ] && listening 1433 || build_standin SqlServerStandIn
 if ! listening 1433; then
   nohup mono $SS_EXE "${SS_ARGS[@]}" --port 1433 > "$RUN/sqlserver-standin.log" 2>&1 &
   wait_port 1433 "SQL Server stand-in"
@@ -46,22 +51,16 @@ if ! listening 2525; then
 fi
 
 # Rendavio API stand-in on 8087, key demo-key (user "Demo User"); what it receives goes to $RUN/rendavio-received.log.
-RV=stubs/RendavioStandIn RV_EXE=stubs/RendavioStandIn/bin/Debug/net48/RendavioStandIn.exe
 if ! listening 8087; then
-  if [ ! -f $RV_EXE ] || [ -n "$(find $RV -name '*.cs' -newer $RV_EXE)" ]; then
-    dotnet build $RV > "$RUN/rendavio-standin-build.log" 2>&1 || { grep -E 'error' "$RUN/rendavio-standin-build.log" >&2; exit 1; }
-  fi
-  nohup mono $RV_EXE --port 8087 --key "demo-key=Demo User" --log "$RUN/rendavio-received.log" > "$RUN/rendavio-standin.log" 2>&1 &
+  build_standin RendavioStandIn
+  nohup mono stubs/RendavioStandIn/bin/Debug/net48/RendavioStandIn.exe --port 8087 --key "demo-key=Demo User" --log "$RUN/rendavio-received.log" > "$RUN/rendavio-standin.log" 2>&1 &
   wait_port 8087 "Rendavio stand-in"
 fi
 
 # SES notification queue stand-in on 8088; it serves the queue in $RUN/ses-queue.json (runs write items there; missing = empty).
-SE=stubs/SesStandIn SE_EXE=stubs/SesStandIn/bin/Debug/net48/SesStandIn.exe
 if ! listening 8088; then
-  if [ ! -f $SE_EXE ] || [ -n "$(find $SE -name '*.cs' -newer $SE_EXE)" ]; then
-    dotnet build $SE > "$RUN/ses-standin-build.log" 2>&1 || { grep -E 'error' "$RUN/ses-standin-build.log" >&2; exit 1; }
-  fi
-  nohup mono $SE_EXE --port 8088 --queue "$RUN/ses-queue.json" > "$RUN/ses-standin.log" 2>&1 &
+  build_standin SesStandIn
+  nohup mono stubs/SesStandIn/bin/Debug/net48/SesStandIn.exe --port 8088 --queue "$RUN/ses-queue.json" > "$RUN/ses-standin.log" 2>&1 &
   wait_port 8088 "SES stand-in"
 fi
 
