@@ -90,6 +90,17 @@ Public Class ModelCrudTests
     End Sub
 
     <Fact>
+    Public Sub SaveDataTableChangesAddsJunctionRowsWithBothKeys()
+        Dim ledger = Guid.NewGuid(), pay = Guid.NewGuid()
+        Dim dt = GetDataTable($"SELECT * FROM LedgerPaymentJunction WHERE LedgerID = '{ledger}'")
+        Dim dr = dt.NewRow()
+        dr("LedgerID") = ledger : dr("PaymentID") = pay : dr("PaidAmount") = 12.5D
+        dt.Rows.Add(dr)
+        LedgerPaymentJunction.SaveDataTableChanges(dt)
+        Assert.Equal((pay, 12.5D), LedgerPaymentJunction.GetListByLedgerId(ledger).Select(Function(j) (j.PaymentID, j.PaidAmount)).Single())
+    End Sub
+
+    <Fact>
     Public Sub PagedCollectionPagesThroughTheRows()
         Dim t = Guid.NewGuid().ToString("N")
         ExecuteNonQuery("INSERT INTO Sounds (SoundsID, [Module], Name) VALUES " &

@@ -82,8 +82,9 @@ Namespace Models
                         Dim obj = DatabaseUtils.NewOfType(Of T)(changeSet.Modified)
                         Dim idName = DatabaseUtils.GetIdFieldName(tableName)
                         ' Copies the grid row's key onto the object so the inserted record keeps
-                        ' the ID the grid already shows.
-                        CallByName(obj, idName, CallType.Set, changeSet.Modified(idName))
+                        ' the ID the grid already shows. A junction has no single key: its row
+                        ' already holds both of its keys.
+                        If idName IsNot Nothing Then CallByName(obj, idName, CallType.Set, changeSet.Modified(idName))
                         obj.SaveAsNew()
                     Case ChangeSet.States.Modified
                         Dim objModified = DatabaseUtils.NewOfType(Of T)(changeSet.Modified)
