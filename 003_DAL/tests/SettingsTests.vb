@@ -49,6 +49,17 @@ Public Class SettingsTests
         Assert.Equal("No days selected in schedule", Assert.Throws(Of Exception)(Function() Scheduled(0, 9).NextDate(#1/3/2024#)).Message)
     End Sub
 
+    <Fact>
+    Public Sub NextDateIsTheScheduleZonesTimeInLocalTime()
+        ' Thursday 17:30 in Sydney (UTC+11 in January) is Thursday 06:30 UTC.
+        Dim rs = Scheduled(0, 4)
+        rs.TimeZone = "Australia/Sydney"
+        rs.Schedule(4).Time = #17:30#
+        Dim utc = Function(d As Date) Date.SpecifyKind(d, DateTimeKind.Utc).ToLocalTime()
+        Assert.Equal(utc(#1/4/2024 6:30#), rs.NextDate(utc(#1/1/2024#)))
+        Assert.Equal(utc(#1/11/2024 6:30#), rs.NextDate(utc(#1/4/2024 12:00#)))
+    End Sub
+
     <Theory>
     <InlineData("", "pending", "")>
     <InlineData("{not json", "pending", "")>

@@ -103,7 +103,7 @@ Public Class ReconcileSettings
             Dim dateInWeekStart = fromTz.Date.AddDays(-fromTz.DayOfWeek)
             Dim minute = (Me.Time - Me.Time.Date).TotalMinutes
             Dim newDate = dateInWeekStart.AddDays(Me.DayNumber).AddMinutes(minute)
-            Dim toLocal = TimeZoneInfo.ConvertTime(newDate, TimeZoneInfo.Local)
+            Dim toLocal = TimeZoneInfo.ConvertTime(newDate, TimeZoneInfo.FindSystemTimeZoneById(timeZone), TimeZoneInfo.Local)
             Return toLocal
         End Function
     End Class
