@@ -33,6 +33,17 @@ Public Class ClinicModelTests
         ' Only a running process whose name holds "Ixmenex" keeps the claim; the test host's does not.
         Assert.False(t.IsSamePid())
         Assert.Equal(0, Table.GetOneById(t.TableID).PID)
+        ' A suite program that runs under another process name (mono-sgen under Mono) keeps its claim
+        ' until it ends.
+        Dim other = Process.Start("sh", "-c ""sleep 30; :"" Ixmenex.exe")
+        t.PID = other.Id
+        t.Save()
+        Assert.False(t.IsSamePid())
+        Assert.Equal(other.Id, Table.GetOneById(t.TableID).PID)
+        other.Kill()
+        other.WaitForExit()
+        Assert.False(t.IsSamePid())
+        Assert.Equal(0, Table.GetOneById(t.TableID).PID)
         t.Delete()
     End Sub
 

@@ -122,7 +122,8 @@ Public Class Table
     ''' <summary>
     ''' PID 0 means no process holds the table. A PID only counts while a process with that ID and a
     ''' name containing Ixmenex is running, so another program that reuses the ID does not hold the
-    ''' table.
+    ''' table. Under Mono every other managed process is named mono-sgen, so its command line
+    ''' (/proc/PID/cmdline, where there is one) counts as its name too.
     ''' </summary>
     Public Function IsSamePid() As Boolean
 
@@ -130,7 +131,7 @@ Public Class Table
         If PID <> 0 Then
 
             ' but the process is not running anymore
-            If Not Process.GetProcesses().Any(Function(p) p.Id = PID AndAlso p.ProcessName.Contains("Ixmenex")) Then
+            If Not Process.GetProcesses().Any(Function(p) p.Id = PID AndAlso (p.ProcessName & CommandLine(p.Id)).Contains("Ixmenex")) Then
 
                 ' unset the PID so that this can be checked from the other side of the program
                 PID = 0
@@ -141,6 +142,11 @@ Public Class Table
 
         ' if the pid is this process then return true
         Return PID = Process.GetCurrentProcess().Id
+    End Function
+
+    Private Shared Function CommandLine(pid As Integer) As String
+        Dim path = $"/proc/{pid}/cmdline"
+        Return If(IO.File.Exists(path), IO.File.ReadAllText(path), "")
     End Function
 
     Public Shared Function GetList(Optional ByVal where As String = Nothing, Optional ByVal orderBy As String = Nothing) As List(Of Table)
