@@ -324,7 +324,8 @@ Public Module DatabaseUtils
             {"PPpreApprovals", "PreApprovalKey"},
             {"GroupUsers", "GroupUsersID"},
             {"Sounds", "SoundsID"},
-            {"PaymentClass", "PaymentClassID"}
+            {"PaymentClass", "PaymentClassID"},
+            {"Dictionaries", "DictionaryID"}
         }
 
         If irregularFieldNames.ContainsKey(tableName) Then Return irregularFieldNames(tableName)

@@ -485,7 +485,7 @@ GO
 
 CREATE TABLE [dbo].[Products] (
     [ProductID] [uniqueidentifier] NOT NULL,
-    [Name] [nvarchar](max) NULL,
+    [ProductName] [nvarchar](max) NULL,
     [Price] [decimal](18, 2) NULL,
     [ProductType] [nvarchar](max) NULL,
     CONSTRAINT [PK_Products] PRIMARY KEY CLUSTERED ([ProductID] ASC)

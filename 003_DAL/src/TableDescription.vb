@@ -70,7 +70,7 @@ Public Class TableDescription
       .Add(New TableDescription("PromotionTypes", "PromotionTypeID", "PromotionTypeName"))
       .Add(New TableDescription("Provider", "ProviderID", "ProviderName"))
       .Add(New TableDescription("ShiftComponents", "ShiftComponentID", "ShiftComponentName"))
-      .Add(New TableDescription("Shifts", "ShiftsID", "ShiftName"))
+      .Add(New TableDescription("Shifts", "ShiftID", "ShiftName"))
       .Add(New TableDescription("ShiftSets", "ShiftSetID", "Name"))
       .Add(New TableDescription("SmtpServers", "SmtpServerID", "ServerName"))
       .Add(New TableDescription("Sounds", "SoundsID", "Name"))

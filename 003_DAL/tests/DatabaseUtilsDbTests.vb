@@ -108,6 +108,12 @@ Public Class DatabaseUtilsDbTests
         Assert.Equal("Ann Lee 2024-03-04 05:06:07", d("Ledgers", l.LedgerID))
         Assert.Equal("Ann Lee Ledger 2024-03-05 01:02:03", TableDescription.GetDescriptorFromTableName("LedgerPaymentJunction", l.LedgerID, pay))
         Assert.Null(d("Unlisted", p.PatientID))
+        Dim product As New Product With {.ProductName = "Knee brace"}
+        product.Save()
+        Dim shift = Guid.NewGuid(), dictionary = Guid.NewGuid()
+        ExecuteNonQuery($"INSERT INTO Shifts (ShiftID, ShiftName) VALUES ('{shift}', 'Early')")
+        ExecuteNonQuery($"INSERT INTO Dictionaries (DictionaryID, Name) VALUES ('{dictionary}', 'Knee')")
+        Assert.Equal(("Knee brace", "Early", "Knee"), (d("Products", product.ProductID), d("Shifts", shift), d("Dictionaries", dictionary)))
     End Sub
 
 End Class

@@ -10,7 +10,7 @@ Public Class Product
         Payment
     End Enum
 
-    Public Property Name As String
+    Public Property ProductName As String
     Public Property Price As Decimal
     Public Property ProductID As Guid
     Public Property ProductType As String
