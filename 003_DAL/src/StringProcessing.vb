@@ -116,7 +116,7 @@ Public Module StringProcessing
     Dim nl = $"\par{vbCrLf}"
     ' Only CRLF pairs become paragraph breaks; a lone LF stays as is.
     Dim s2 = s1.Trim?.Replace(vbCrLf, nl)
-    Return "/{\rtf1\ansi\deff0{\fonttbl{\f0\fnil\fcharset0 Microsoft Sans Serif;}}" _
+    Return "{\rtf1\ansi\deff0{\fonttbl{\f0\fnil\fcharset0 Microsoft Sans Serif;}}" _
     & "\n\viewkind4\uc1\pard\lang1033\f0\fs16 " _
     & s2 _
     & "\par" _

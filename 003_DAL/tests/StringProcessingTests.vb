@@ -58,7 +58,7 @@ Public Class StringProcessingTests
     <Fact>
     Public Sub TextToRtfTrimsAndBreaksOnlyOnCrLf()
         Dim rtf = TextToRtf(" a" & vbCrLf & "b" & vbLf & "c ")
-        Assert.StartsWith("/{\rtf1\ansi", rtf)
+        Assert.StartsWith("{\rtf1\ansi", rtf)
         Assert.EndsWith("\fs16 a\par" & vbCrLf & "b" & vbLf & "c\par\n}", rtf)
         Assert.EndsWith("\fs16 \par\n}", TextToRtf(Nothing))
     End Sub
