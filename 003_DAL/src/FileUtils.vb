@@ -121,15 +121,17 @@ Public Module FileUtils
     End Function
 
     ''' <summary>
-    ''' Is file in use
+    ''' Is file in use: it can't be opened exclusively. A missing file is not in use.
     ''' </summary>
     Public Function IsFileInUse(filename As String) As Boolean
 
         Try
-            File.Create(filename).Dispose()
-            Return True
-        Catch ex As Exception
+            File.Open(filename, FileMode.Open, FileAccess.Read, FileShare.None).Dispose()
             Return False
+        Catch ex As FileNotFoundException
+            Return False
+        Catch ex As Exception
+            Return True
         End Try
     End Function
 

@@ -44,6 +44,20 @@ Public Class FileUtilsTests
     End Sub
 
     <Fact>
+    Public Sub IsFileInUseOnlyWhileOpenElsewhereAndLeavesTheFile()
+        Dim f = Path.GetTempFileName()
+        File.WriteAllText(f, "abc")
+        Assert.False(IsFileInUse(f))
+        Using File.OpenRead(f)
+            Assert.True(IsFileInUse(f))
+        End Using
+        Assert.Equal("abc", File.ReadAllText(f))
+        File.Delete(f)
+        Assert.False(IsFileInUse(f))
+        Assert.False(File.Exists(f))
+    End Sub
+
+    <Fact>
     Public Sub DeleteFileRemovesReadOnlyFilesAndAcceptsMissingOnes()
         Dim f = Path.GetTempFileName()
         File.SetAttributes(f, FileAttributes.ReadOnly)
