@@ -478,6 +478,14 @@ namespace Imaging
                 {
                     daImages = new System.Data.SqlClient.SqlDataAdapter("SELECT ImageID, ImageTypeID, PatientID, [Date], Reviewed, Analysed, DICOMOriginal, Rotation, X0, Y0, Width, Height, Brightness, Contrast, DPI, Zoom, FlipX, FlipY, LiftUsed, LiftSide, CalibrationBar, CalibrationBarOrientation, Calibrated, Source FROM Images WHERE ImageID = @ImageID", conSLDB);
                     daImages.SelectCommand.Parameters.AddWithValue("@ImageID", oneImageID);
+                    // The patient and image type come from the image's own row: the contrast, ROI and patient rows are read by them.
+                    var own = new System.Data.DataTable();
+                    daImages.Fill(own);
+                    if (own.Rows.Count > 0)
+                    {
+                        m_PatientID = (System.Guid)own.Rows[0]["PatientID"];
+                        m_ImageTypeID = (System.Guid)own.Rows[0]["ImageTypeID"];
+                    }
                 }
 
                 if (initialOnly)

@@ -249,11 +249,17 @@ namespace Imaging
             GraphicsState state = g.Save();
             g.InterpolationMode = InterpolationMode.HighQualityBicubic;
             using (Matrix m = ViewMatrix(fullImage)) g.MultiplyTransform(m);
-            float c = 1 + trkbarContrast.Value / 100f, b = trkbarBrightness.Value / 100f + (1 - c) / 2;
-            using (var ia = new ImageAttributes())
+            float c = 1 + trkbarContrast.Value / 100f, b = (trkbarBrightness.Value / 100f + (1 - c) / 2) * 255;
+            // Each channel c * v + b, stopped at 0 and 255 (libgdiplus wraps a ColorMatrix's results below 0).
+            using (var adjusted = bm.Clone(new Rectangle(0, 0, bm.Width, bm.Height), PixelFormat.Format24bppRgb))
             {
-                ia.SetColorMatrix(new ColorMatrix(new[] { new[] { c, 0, 0, 0, 0f }, new[] { 0, c, 0, 0, 0f }, new[] { 0, 0, c, 0, 0f }, new[] { 0, 0, 0, 1f, 0 }, new[] { b, b, b, 0, 1f } }));
-                g.DrawImage(bm, new Rectangle(0, 0, bm.Width, bm.Height), 0, 0, bm.Width, bm.Height, GraphicsUnit.Pixel, ia);
+                BitmapData bd = adjusted.LockBits(new Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb);
+                byte[] rgbValues = new byte[bd.Stride * bd.Height];
+                System.Runtime.InteropServices.Marshal.Copy(bd.Scan0, rgbValues, 0, rgbValues.Length);
+                for (int i = 0; i < rgbValues.Length; i++) rgbValues[i] = (byte)Math.Max(0, Math.Min(255, c * rgbValues[i] + b));
+                System.Runtime.InteropServices.Marshal.Copy(rgbValues, 0, bd.Scan0, rgbValues.Length);
+                adjusted.UnlockBits(bd);
+                g.DrawImage(adjusted, new Rectangle(0, 0, bm.Width, bm.Height), 0, 0, bm.Width, bm.Height, GraphicsUnit.Pixel);
             }
             DrawRegistrationLines(g, fullImage ? 1 : Value("LocalZoom", 1));
             g.Restore(state);

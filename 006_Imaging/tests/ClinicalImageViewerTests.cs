@@ -173,6 +173,41 @@ namespace Imaging.Tests
             Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM ImageContrastBrightness WHERE ImageID = @p0", ids[1])));
         }
 
+        // The image as SaveRenderedImage writes it for letters, read back.
+        static Bitmap Rendered(Viewer v)
+        {
+            string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".jpg");
+            v.SaveRenderedImage(path, true);
+            var b = new Bitmap(new MemoryStream(File.ReadAllBytes(path)));
+            File.Delete(path);
+            return b;
+        }
+
+        [Fact]
+        public void ContrastAndBrightness_StopEachChannelAtBlack()
+        {
+            var (patient, type, _) = Seed(1);
+            var v = new Viewer();
+            v.ShowImage(patient, type);
+            v.Get<TrackBar>("trkbarContrast").Value = 30;
+            v.Get<TrackBar>("trkbarBrightness").Value = -40;
+            Bitmap b = Rendered(v);
+            Assert.InRange(b.GetPixel(1, 20).R, 0, 8);     // 101 * 1.3 - 140: below 0, so black
+            Assert.InRange(b.GetPixel(39, 20).R, 32, 48);  // 139 * 1.3 - 140 = 40
+        }
+
+        [Fact]
+        public void ShowImageById_AppliesTheImagesSavedAdjustments_AndNamesItsPatient()
+        {
+            var (_, type, ids) = Seed(1);
+            Scalar("INSERT INTO ImageContrastBrightness (ImageContrastBrightnessID, ImageID, Contrast, Brightness) VALUES (@p0, @p1, 0, 20)", Guid.NewGuid(), ids[0]);
+            Scalar("INSERT INTO ImageContrasting (ImageContrastID, ImageID, ImageTypeID, StartX, StartY, EndX, ENDY) VALUES (@p0, @p1, @p2, 10, 10, 30, 30)", Guid.NewGuid(), ids[0], type);
+            var v = new Viewer();
+            v.ShowImage(ids[0], true);
+            Assert.InRange(Rendered(v).GetPixel(1, 20).R, 43, 59);  // 101: black by the ROI, then + 0.2 * 255
+            Assert.StartsWith("Annie Lee - Lateral", v.Label);
+        }
+
         [Fact]
         public void RoiContrast_IsSavedAppliedAndReset()
         {
