@@ -20,7 +20,8 @@ Partial Public Class WordInterop
 
     Private Const Delimiter As String = vbTab
 
-    Private Const PathMergeImages As String = "C:\MergeImages"
+    ' "/": Mono's Directory.CreateDirectory takes "C:\MergeImages" as one folder's name, not the C:/MergeImages its files map to.
+    Private Const PathMergeImages As String = "C:/MergeImages"
 
     Private ReadOnly _filenameMergeTxt As String
 

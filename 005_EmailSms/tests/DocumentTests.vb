@@ -79,9 +79,8 @@ Public Class DocumentTests
         Using b As New Bitmap(30, 20)
             b.Save(Path.Combine(Services.Data, "Images", $"{imageId}.png"), Drawing.Imaging.ImageFormat.Png)
         End Using
-        ' The images go to "C:\MergeImages": under MONO_IOMAP=all (run-tests.sh) a file in it is ./C:/MergeImages/..., but
-        ' Directory.CreateDirectory makes a folder named "C:\MergeImages", so the mapped one is made here.
-        Directory.CreateDirectory(Path.Combine(Environment.CurrentDirectory, "C:", "MergeImages"))
+        ' No image folder yet, as in a fresh working directory: the merge makes it.
+        If Directory.Exists("C:/MergeImages") Then Directory.Delete("C:/MergeImages", True)
         Dim letter = NewTemplate("Letter", ".docx", images:=True), leaflet = NewTemplate("Leaflet", ".txt")
         WriteDocx(letter.FileName(), Field("MERGEFIELD FirstName") & Text(" ") & Field("MERGEFIELD LastName"), Text("Diagnosis: ") & Field("MERGEFIELD Diagnosis"),
                   Text("By ") & Field("MERGEFIELD CurrentUserGivenName"), Field("INCLUDEPICTURE ""C:\\MergeImages\\Lateral.jpg"""))
