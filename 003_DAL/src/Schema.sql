@@ -790,13 +790,13 @@ CREATE TABLE [dbo].[PatientsExams] (
     [ManagementPlan] [nvarchar](max) NULL,
     [Prognosis] [nvarchar](max) NULL,
     [xrRequestDate] [datetime] NULL,
-    [xrRequestingDr] [nvarchar](100) NULL,
+    [xrRequestingDr] [uniqueidentifier] NULL,
     [xrIndication1] [nvarchar](200) NULL,
     [xrIndication2] [nvarchar](200) NULL,
     [xrIndication3] [nvarchar](200) NULL,
-    [xrStudy1] [nvarchar](200) NULL,
-    [xrStudy2] [nvarchar](200) NULL,
-    [xrStudy3] [nvarchar](200) NULL,
+    [xrStudy1] [uniqueidentifier] NULL,
+    [xrStudy2] [uniqueidentifier] NULL,
+    [xrStudy3] [uniqueidentifier] NULL,
     [xrNumImages] [int] NULL,
     CONSTRAINT [PK_PatientsExams] PRIMARY KEY CLUSTERED ([PatientsExamID] ASC)
 )

@@ -65,12 +65,14 @@ Public Class DocumentTests
 
     <Fact>
     Public Sub RenderFromTemplatesIds_MergesWordTemplates_CopiesOthers_OneDocumentEach()
-        Dim doctor As New User With {.GivenName = "Sam", .FamilyName = "Reid"}
+        Dim doctor As New User With {.Title = "Dr", .GivenName = "Sam", .FamilyName = "Reid"}
         doctor.Save()
-        Dim parentId = Guid.NewGuid(), patientId = Guid.NewGuid(), typeId = Guid.NewGuid(), imageId = Guid.NewGuid(), dictionaryId = Guid.NewGuid()
+        Dim parentId = Guid.NewGuid(), patientId = Guid.NewGuid(), typeId = Guid.NewGuid(), imageId = Guid.NewGuid(), dictionaryId = Guid.NewGuid(), itemId = Guid.NewGuid()
         Exec("INSERT INTO Parents (ParentID, FamilyName) VALUES (@p0, 'Lee')", parentId)
         Exec("INSERT INTO Patients (PatientID, ParentID, FirstName, LastName, PreferredDoctorID) VALUES (@p0, @p1, 'Ann', 'Lee', @p2)", patientId, parentId, doctor.UserID)
-        Exec("INSERT INTO PatientsExams (PatientsExamID, PatientID, UserID, [Date], Diagnosis) VALUES (@p0, @p1, @p2, @p3, 'lbp, HA; sprain')", Guid.NewGuid(), patientId, doctor.UserID, Now)
+        Exec("INSERT INTO MedicareItems (MedicareItemID, ItemNo, Description) VALUES (@p0, '58106', 'Lumbosacral spine X-ray')", itemId)
+        Exec("INSERT INTO PatientsExams (PatientsExamID, PatientID, UserID, [Date], Diagnosis, xrRequestingDr, xrStudy1) VALUES (@p0, @p1, @p2, @p3, 'lbp, HA; sprain', @p2, @p4)",
+             Guid.NewGuid(), patientId, doctor.UserID, Now, itemId)
         Exec("INSERT INTO Dictionaries (DictionaryID, Name) VALUES (@p0, 'Diagnosis')", dictionaryId)
         Exec("INSERT INTO DictionaryHeadings (DictionaryHeadingID, DictionaryID, ShortCode, DictionaryHeading) VALUES (@p0, @p1, 'LBP', 'Low back pain'), (@p2, @p1, 'HA', 'Headache')",
              Guid.NewGuid(), dictionaryId, Guid.NewGuid())
@@ -83,7 +85,7 @@ Public Class DocumentTests
         If Directory.Exists("C:/MergeImages") Then Directory.Delete("C:/MergeImages", True)
         Dim letter = NewTemplate("Letter", ".docx", images:=True), leaflet = NewTemplate("Leaflet", ".txt")
         WriteDocx(letter.FileName(), Field("MERGEFIELD FirstName") & Text(" ") & Field("MERGEFIELD LastName"), Text("Diagnosis: ") & Field("MERGEFIELD Diagnosis"),
-                  Text("By ") & Field("MERGEFIELD CurrentUserGivenName"), Field("INCLUDEPICTURE ""C:\\MergeImages\\Lateral.jpg"""))
+                  Text("By ") & Field("MERGEFIELD CurrentUserGivenName"), Field("MERGEFIELD xrRequestingDr") & Text(": ") & Field("MERGEFIELD xrStudy1"), Field("INCLUDEPICTURE ""C:\\MergeImages\\Lateral.jpg"""))
         File.WriteAllText(leaflet.FileName(), "Stretch daily")
 
         Dim docs = Render(patientId, doctor.UserID, letter, leaflet)
@@ -93,7 +95,7 @@ Public Class DocumentTests
         ' Each document has its own DocID from the database, and so its own barcode.
         Assert.NotEqual(docs(0).DocID, docs(1).DocID)
         ' The barcode (EAN-13 drawn 200 x 67, turned upright) and the rendered image, linked by the merge, then embedded.
-        Assert.Equal({"Ann Lee", "Diagnosis: Low back pain; Headache; sprain", "By Sam", "", ".png 67 x 200", ".jpg 30 x 20"}, ReadDocx(docs(0).GetFileName()))
+        Assert.Equal({"Ann Lee", "Diagnosis: Low back pain; Headache; sprain", "By Sam", "Dr Sam Reid: 58106 Lumbosacral spine X-ray", "", ".png 67 x 200", ".jpg 30 x 20"}, ReadDocx(docs(0).GetFileName()))
         Assert.Equal("Stretch daily", File.ReadAllText(docs(1).GetFileName()))
         Dim mergeFile = File.ReadAllLines(Path.Combine(FileUtils.GetSpecialDir(FileUtils.SpecialDir.TempStorage), "Merge.txt")).Select(Function(l) l.Split(vbTab(0))).ToArray()
         Assert.Equal("Ann", mergeFile(1)(Array.IndexOf(mergeFile(0), "FirstName")))
