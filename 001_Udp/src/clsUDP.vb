@@ -365,9 +365,9 @@ Public Class clsUDP
             'delete old entries from _recentCommands
             Dim old = (From kvp In _recentCommands
                        Where kvp.Value < Now() - _ignoreTimeout).ToList
-            old.ForEach(Function(kvp) _recentCommands.TryRemove(kvp.Key, kvp.Value))
+            old.ForEach(Function(kvp) CType(_recentCommands, ICollection(Of KeyValuePair(Of String, Date))).Remove(kvp))
             Dim commandID = command.ToString()
-            If _recentCommands.ContainsKey(commandID) Then
+            If Not _recentCommands.TryAdd(commandID, Now()) Then
                 'Same command already received within the ignore timeout - ignore
                 returnVal = True
                 'Update timestamp
@@ -375,7 +375,6 @@ Public Class clsUDP
                 Dim success As Boolean = _recentCommands.TryGetValue(commandID, existing)
                 If success Then _recentCommands.TryUpdate(commandID, Now(), existing)
             Else
-                _recentCommands.TryAdd(commandID, Now())
                 returnVal = False
             End If
         Catch ex As Exception

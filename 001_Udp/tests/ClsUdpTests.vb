@@ -65,6 +65,33 @@ Public Class ClsUdpTests
     End Sub
 
     ''' <summary>
+    ''' Three copies of each command at once, as an instance registered under three addresses gets them; again after
+    ''' the ignore timeout, while the old entries are being removed. Each command is delivered once a round.
+    ''' </summary>
+    <Fact>
+    Public Sub CopiesArrivingTogetherAreDeliveredOnce()
+        RequireLoopbackOnly()
+        Using peer As New PeerProcess(), client As New Sockets.UdpClient()
+            Dim port = CInt(Rows($"pid = {peer.Pid}").Rows(0)("Port"))
+            Dim cmds = Enumerable.Range(0, 100).Select(Function(i) New UDPCommandObject(UDPCommand.Patients, Guid.NewGuid()).ToString()).ToList()
+            For round = 1 To 2
+                For Each bytes In cmds.Select(Function(c) Text.Encoding.ASCII.GetBytes(c))
+                    For copy = 1 To 3
+                        client.Send(bytes, bytes.Length, "127.0.0.1", port)
+                    Next
+                    Thread.Sleep(1)
+                Next
+                Thread.Sleep(700)
+            Next
+            Dim received As New List(Of String)
+            Do
+                received.Add(peer.NextLine(1000))
+            Loop While received.Last() IsNot Nothing
+            Assert.Equal(cmds.Concat(cmds).Select(Function(c) $"CMD {c}").OrderBy(Function(l) l), received.Where(Function(l) l IsNot Nothing).OrderBy(Function(l) l))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The Peer program in its own process, registered before this process sends anything.
     ''' </summary>
     Private Class PeerProcess
