@@ -18,7 +18,7 @@ namespace Rendavio
 
         private static string GetUri(bool testMode)
         {
-            if (ConfigurationManager.AppSettings["RendavioUrl"] is string url) return url;
+            if (ConfigurationManager.AppSettings["RendavioUrl"] is string url && url != "") return url;
             return testMode ? "http://172.16.1.22:3000" : "https://app.rendavio.example";
         }
 

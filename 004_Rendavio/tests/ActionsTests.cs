@@ -26,6 +26,18 @@ namespace Rendavio.Tests
             Assert.Null(actions.TestConnection());
         }
 
+        [Fact]
+        public void TestConnectionWithAnEmptyUrlSettingUsesTheBuiltInAddressAndReturnsNull()
+        {
+            var config = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".config");
+            File.WriteAllText(config, "<configuration><appSettings><add key=\"RendavioUrl\" value=\"\" /></appSettings></configuration>");
+            var domain = AppDomain.CreateDomain("empty RendavioUrl", null, new AppDomainSetup { ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, ConfigurationFile = config });
+            domain.DoCallBack(() => AppDomain.CurrentDomain.SetData("null", new Actions(StandIns.Key).TestConnection() == null));
+            Assert.Equal(true, domain.GetData("null"));
+            AppDomain.Unload(domain);
+            File.Delete(config);
+        }
+
         [Theory]
         [InlineData("c1", 130)]
         [InlineData(null, 20)]
