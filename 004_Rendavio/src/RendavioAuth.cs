@@ -115,7 +115,7 @@ namespace Rendavio
                 request.ContentType = $"application/{mediaType}";
                 request.Method = "POST";
 
-                var byteArray = Encoding.ASCII.GetBytes(body);
+                var byteArray = Encoding.UTF8.GetBytes(body);
                 request.ContentLength = byteArray.Length;
                 using (var dataStream = request.GetRequestStream())
                 {

@@ -45,14 +45,14 @@ namespace Rendavio.Tests
         {
             var body = string.Concat(Enumerable.Range(0, length).Select(i => (char)('a' + i % 26)));
             var before = StandIns.Records().Length;
-            new Actions(StandIns.Key).SendSms(clientId, "Ann", "Lee", "0412 345 678", body);
+            new Actions(StandIns.Key).SendSms(clientId, "Zoë", "Ngô", "0412 345 678", body);
             Assert.Equal(before + 1, StandIns.Records().Length);
             var evt = StandIns.LastItem();
             Assert.Equal(clientId == null ? new string[0] : new[] { clientId }, evt["clientIds"].ToObject<string[]>());
             Assert.Equal("sms", (string)evt["type"]);
             Assert.Equal(body, (string)evt["info"]);
             Assert.Equal(body.Substring(0, Math.Min(length, 120)), (string)evt["title"]);
-            Assert.Equal("Ann Lee <0412 345 678>", (string)evt["number"]);
+            Assert.Equal("Zoë Ngô <0412 345 678>", (string)evt["number"]);
         }
 
         [Fact]
