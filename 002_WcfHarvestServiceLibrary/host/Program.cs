@@ -21,7 +21,9 @@ static class Program
         host.Open();
         Console.WriteLine($"EmailHarvestService listening on {address}");
         UnixSignal.WaitAny(new[] { new UnixSignal(Signum.SIGINT), new UnixSignal(Signum.SIGTERM) });
-        host.Close();
         main.WindItUp();
+        host.Close();
+        // On a thread of its own: Mono's ServiceHost leaves this one a finished TransactionScope, which fails every SqlConnection.Open.
+        System.Threading.Tasks.Task.Run(() => Udp.clsUDP.SharedUdp.Close()).Wait();
     }
 }

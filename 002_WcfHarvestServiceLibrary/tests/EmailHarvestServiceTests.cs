@@ -5,6 +5,8 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Threading;
+using System.Threading.Tasks;
 using DAL;
 using Xunit;
 
@@ -22,6 +24,7 @@ namespace WcfHarvestServiceLibrary.Tests
         private readonly object _oldServer = DatabaseUtils.ExecuteScalar("SELECT SmtpServerTransID FROM SystemSettings");
         private readonly Process _smtp;
         public HarvestHostProcess Host { get; }
+        public int SmtpPid => _smtp.Id;
 
         public HarvestFixture()
         {
@@ -163,6 +166,34 @@ namespace WcfHarvestServiceLibrary.Tests
             Assert.DoesNotContain(lines, l => l.Contains("bad "));
             Assert.Equal((a, null, b), (Harvested("Patients", patient), Harvested("Parents", parentWithPatientsAddress), Harvested("Parents", parent)));
             Assert.DoesNotContain(CsvLines(NewMail(Service.HarvestNow)), l => l.Contains(_f.Tag));
+        }
+
+        /// <summary>SIGTERM while the SMTP server holds the harvest's message: the host finishes the harvest and answers, then stops and removes its IPAddresses row.</summary>
+        [Fact]
+        public void SigtermDuringAHarvestStopsTheHostAfterItAndRemovesItsIpAddressesRow()
+        {
+            RequireLoopbackOnly();
+            var d = $"d.{_f.Tag}@example.org";
+            Patient(d);
+            void Kill(string signal, int pid) => Process.Start("kill", $"-{signal} {pid}").WaitForExit();
+            using (var host = new HarvestHostProcess())
+            {
+                host.Service.SetEHState(new EHState { CheckInterval = "Weekly", NextCheckDate = DateTime.Today.AddYears(1), DestinationEmail = $"dest.{_f.Tag}@example.org" });
+                var mail = NewMail(() =>
+                {
+                    Kill("STOP", _f.SmtpPid);
+                    var harvest = Task.Run(host.Service.HarvestNow);
+                    Thread.Sleep(3000);
+                    Kill("TERM", host.Process.Id);
+                    Thread.Sleep(1000);
+                    Kill("CONT", _f.SmtpPid);
+                    harvest.Wait();
+                    Assert.True(host.Process.WaitForExit(30000));
+                });
+                Assert.Contains(d, mail);
+                Assert.Equal(0, host.Process.ExitCode);
+                Assert.Empty(DatabaseUtils.GetDataTable($"SELECT * FROM IPAddresses WHERE pid = {host.Process.Id}").Rows);
+            }
         }
 
         [Fact]

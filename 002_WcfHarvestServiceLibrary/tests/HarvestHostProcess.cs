@@ -18,6 +18,7 @@ namespace WcfHarvestServiceLibrary.Tests
         private readonly string _address = $"http://127.0.0.1:{FreePort()}/EmailHarvestService";
         private Process _process;
         public IEmailHarvestService Service { get; }
+        public Process Process => _process;
 
         public HarvestHostProcess()
         {
