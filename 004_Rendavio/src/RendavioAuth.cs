@@ -25,6 +25,7 @@ namespace Rendavio
 
         private readonly string _apiKey;
         private readonly TimeSpan _jwtRefreshBefore = new TimeSpan(0, 10, 0);
+        private bool _checkingTime;
 
         public RendavioAuth(string url, string apiKey)
         {
@@ -37,7 +38,11 @@ namespace Rendavio
             var body = $"apiKey={_apiKey}";
             var responseBody = HttpPost("/login", body, "x-www-form-urlencoded", false);
             _authObject = JsonConvert.DeserializeObject<AuthObjectDef>(responseBody);
-            if (!TimeOk())
+            bool timeOk;
+            _checkingTime = true; // TimeOk's request uses the new token as it is, however near its expiry
+            try { timeOk = TimeOk(); }
+            finally { _checkingTime = false; }
+            if (!timeOk)
             {
                 _authObject = null;
                 throw new Exception("Time or timezone incorrect on this pc. Check your settings and retry.");
@@ -57,7 +62,7 @@ namespace Rendavio
 
         private DateTime LocalToUtc(DateTime input)
         {
-            return DateTime.SpecifyKind(input, DateTimeKind.Local).ToUniversalTime();
+            return input.ToUniversalTime(); // a value of unspecified kind counts as local
         }
 
         private string GetJwt()
@@ -72,7 +77,7 @@ namespace Rendavio
                 // already have an auth object, however its expiry could be near.
                 var expireTimeUtc = LocalToUtc(_authObject.user.jwtExpiry);
                 var refreshTimeUtc = expireTimeUtc.Subtract(_jwtRefreshBefore);
-                if (DateTime.UtcNow > refreshTimeUtc) LogIn(); // refresh time has passed - time to get a new one
+                if (DateTime.UtcNow > refreshTimeUtc && !_checkingTime) LogIn(); // refresh time has passed - time to get a new one
             }
             return _authObject?.jwt;
         }
@@ -137,13 +142,14 @@ namespace Rendavio
                     var resp = (HttpWebResponse)ex.Response;
                     if (resp.StatusCode == HttpStatusCode.NotFound)
                     {
+                        resp.Close();
                         throw new ApplicationException($"Unable to find {uriWithoutRoot}");
                     }
                     using (var reader = new StreamReader(resp.GetResponseStream()))
                     {
                         var details = reader.ReadToEnd().Trim();
                         throw new ApplicationException(
-                            $"Unable to use {uriWithoutRoot}, Response code: {resp.StatusCode}, {Environment.NewLine}Message: {details}, {Environment.NewLine}body: {body}");
+                            $"Unable to use {uriWithoutRoot}, Response code: {resp.StatusCode}, {Environment.NewLine}Message: {details}");
                     }
                 }
                 if (ex.Status == WebExceptionStatus.ConnectFailure)

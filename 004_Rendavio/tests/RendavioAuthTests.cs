@@ -32,6 +32,14 @@ namespace Rendavio.Tests
         }
 
         [Fact]
+        public void ATokenLivingUnderTenMinutesIsUsedAfterLogIn()
+        {
+            var auth = new RendavioAuth(StandIns.NearExpiryUrl, StandIns.Key);
+            Assert.NotNull(auth.AuthObject.jwt);
+            auth.HttpGet("/api/sites");
+        }
+
+        [Fact]
         public void LogInFailsWhenTheServersTimeIsOffByMoreThan15Minutes()
         {
             var ex = Assert.Throws<Exception>(() => new RendavioAuth(StandIns.FastClockUrl, StandIns.Key).LogIn());
@@ -68,7 +76,7 @@ namespace Rendavio.Tests
         {
             var ex = Assert.Throws<ApplicationException>(() => _auth.HttpPost("/login", "apiKey=wrong-key", useAuthHeader: false));
             Assert.StartsWith("Unable to use /login, Response code: Unauthorized", ex.Message);
-            Assert.EndsWith("body: apiKey=wrong-key", ex.Message);
+            Assert.DoesNotContain("wrong-key", ex.Message);
         }
 
         [Fact]

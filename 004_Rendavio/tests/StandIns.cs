@@ -10,11 +10,11 @@ using Xunit;
 
 namespace Rendavio.Tests
 {
-    // Starts the Rendavio stand-ins the tests use (unless already listening): 8187 as in App.config, 8188 with its clock 30 minutes ahead, 8189 with tokens of 10 min 2 s.
+    // Starts the Rendavio stand-ins the tests use (unless already listening): 8187 as in App.config, 8188 with its clock 30 minutes ahead, 8189 with tokens of 10 min 2 s, 8190 with tokens of 5 min.
     public sealed class StandIns : IDisposable
     {
         public const string Key = "test-key", Name = "Test User";
-        public const string Url = "http://127.0.0.1:8187", FastClockUrl = "http://127.0.0.1:8188", ShortTokenUrl = "http://127.0.0.1:8189";
+        public const string Url = "http://127.0.0.1:8187", FastClockUrl = "http://127.0.0.1:8188", ShortTokenUrl = "http://127.0.0.1:8189", NearExpiryUrl = "http://127.0.0.1:8190";
         static readonly string Dir = AppDomain.CurrentDomain.BaseDirectory;
         public static readonly string Log = Path.Combine(Dir, "standin-8187.log");
         readonly List<Process> _started = new List<Process>();
@@ -24,6 +24,7 @@ namespace Rendavio.Tests
             Start(8187, "");
             Start(8188, "--clock-offset-minutes 30");
             Start(8189, "--token-seconds 602");
+            Start(8190, "--token-seconds 300");
         }
 
         void Start(int port, string options)
