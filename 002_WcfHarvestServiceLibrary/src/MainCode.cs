@@ -32,11 +32,16 @@ namespace WcfHarvestServiceLibrary
         }
 
 
+        private static readonly object ProcessingLock = new object();
+
         private void SetAsProcessing()
         {
-            while (modCommon.Processing)
+            while (true)
+            {
+                lock (ProcessingLock) // check and set in one step, so two calls can't both go on
+                    if (!modCommon.Processing) { modCommon.Processing = true; return; }
                 Thread.Sleep(100);
-            modCommon.Processing = true;
+            }
         }
 
 
@@ -255,9 +260,11 @@ namespace WcfHarvestServiceLibrary
         {
             var SB = new System.Text.StringBuilder();
             SB.AppendLine("\"FirstName\",\"LastName\",\"Email\",\"DOB\",\"MobilePhone\",\"PracticeName\"");
-            harvestedEmails.ForEach((he) => SB.AppendLine($"\"{he.FirstName}\",\"{he.LastName}\",\"{he.Email}\",\"{he.Dob}\",\"{he.MobilePhone}\",\"{he.PracticeName}\""));
+            harvestedEmails.ForEach((he) => SB.AppendLine($"\"{Csv(he.FirstName)}\",\"{Csv(he.LastName)}\",\"{Csv(he.Email)}\",\"{he.Dob}\",\"{Csv(he.MobilePhone)}\",\"{Csv(he.PracticeName)}\""));
             return SB.ToString();
         }
+
+        private static string Csv(string field) => field?.Replace("\"", "\"\"");
 
         private void SendEmailList(List<HarvestedEmail> harvestedEmails)
         {
