@@ -9,6 +9,7 @@ Public Class clsUDP
     Public Event ShutDown()
     Private WithEvents bwUDPReceive As New System.ComponentModel.BackgroundWorker() With {.WorkerSupportsCancellation = True}
     Private _udpReceiveClient As Net.Sockets.UdpClient
+    Private ReadOnly _udpSendClient As New Net.Sockets.UdpClient(0)
     Private Const StartPort As Integer = 51000
     Private ReadOnly _instanceGuid As Guid = Guid.NewGuid
     Private _conSldbConnectionString As String
@@ -33,10 +34,10 @@ Public Class clsUDP
             If Not InitialiseSldb() Then Return
             CreateIpAddressesTableIfNotExist()
             If Not InitPort = True Then Return
-            GetMyIpAddresses()
-            UpdatePresence()
             If enableReceive Then StartReceive()
             InitTmrImHere()
+            GetMyIpAddresses()
+            UpdatePresence()
         Catch ex As Exception
             LogExToFile("clsUdp - New", ex, {$"enableReceive: {enableReceive}"})
         End Try
@@ -173,6 +174,7 @@ Public Class clsUDP
         For i = 0 To _myIpAddresses.Length - 1
             sb.AppendFormat(" or IPAddress = '{0}'", _myIpAddresses(i))
         Next
+        If sb.Length = 0 Then sb.Append(" or 1 = 0") 'no address: no entry of ours
         sb.Remove(0, 4)
         Return String.Format(" where ({0}) AND pid = {1}", sb, Process.GetCurrentProcess.Id)
     End Function
@@ -239,6 +241,7 @@ Public Class clsUDP
         _udpClosing = True
         Try
             _udpReceiveClient.Close()
+            _udpSendClient.Close()
             DisposeTimer(_tmrImHere)
             If bwUDPReceive.IsBusy Then bwUDPReceive.CancelAsync()
             RemoveMyEntry()
@@ -260,7 +263,7 @@ Public Class clsUDP
         Try
             Dim localIpAddresses = GetIpAddresses()
             Dim sendObj As New UDPCommandObject(udpSendCommand, udpSendId, udpParameters)
-            Dim senderClient = New Net.Sockets.UdpClient(0)
+            Dim senderClient = _udpSendClient
             Dim bytSend As Byte() = System.Text.Encoding.ASCII.GetBytes(sendObj.ToString()) 'convert the message to bytes
 
             For Each localIp As LocalIpAddress In localIpAddresses
@@ -315,6 +318,10 @@ Public Class clsUDP
     End Class
 
     Private Shared Sub SendCallBack(ByVal ar As IAsyncResult)
+        Try
+            CType(ar.AsyncState, Net.Sockets.UdpClient).EndSend(ar)
+        Catch ex As ObjectDisposedException 'closed while sending
+        End Try
     End Sub
 
     <DebuggerHidden>
