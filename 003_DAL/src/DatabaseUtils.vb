@@ -387,9 +387,9 @@ Public Module DatabaseUtils
 
     Public Function CreateWhereInClause(fieldName As String, guids As List(Of Guid), Optional notIn As Boolean = False) As String
         ' An empty IN list is not valid SQL, so this returns a condition between two fresh GUIDs
-        ' that never matches.
+        ' that never matches, or with notIn one that always does.
         If guids.Count = 0 Then
-            Return $"'{Guid.NewGuid()}' = '{Guid.NewGuid()}'"
+            Return $"'{Guid.NewGuid()}' {If(notIn, "<>", "=")} '{Guid.NewGuid()}'"
         End If
 
         ' ("ID", {a, b}) gives "ID IN ('a', 'b')". fieldName is inserted as given.
@@ -398,6 +398,7 @@ Public Module DatabaseUtils
     End Function
 
     Public Function CreateWhereInClause(fieldName As String, ids As List(Of String), Optional notIn As Boolean = False) As String
+        If ids.Count = 0 Then Return CreateWhereInClause(fieldName, New List(Of Guid), notIn)
         Return String.Format("{0} {1}IN ({2})", fieldName, If(notIn, "NOT ", ""),
                              String.Join(", ", ids.Select(Function(id) $"'{CleanApostrophes(id)}'")))
     End Function

@@ -57,6 +57,10 @@ Public Class DatabaseUtilsDbTests
         Dim inSql = Function(ids As List(Of Guid)) $"SELECT BankAccountID FROM BankAccounts WHERE {CreateWhereInClause("BankAccountID", ids)}"
         Assert.Equal({y}, GetListOfGuid(inSql(New List(Of Guid) From {y}), "BankAccountID"))
         Assert.Empty(GetListOfGuid(inSql(New List(Of Guid)), "BankAccountID"))
+        Dim ofT = Function(clause As String) GetListOfGuid($"SELECT BankAccountID FROM BankAccounts WHERE AccountType = '{t}' AND {clause} ORDER BY AccountName", "BankAccountID")
+        Assert.Equal({x, y}, ofT(CreateWhereInClause("BankAccountID", New List(Of Guid), True)))
+        Assert.Equal({x, y}, ofT(CreateWhereInClause("AccountName", New List(Of String), True)))
+        Assert.Empty(ofT(CreateWhereInClause("AccountName", New List(Of String))))
         Dim ds As New DataSet()
         AddOrRefreshDataTableInDataSet(ds, "Accounts", sql)
         Dim held = ds.Tables("Accounts")
