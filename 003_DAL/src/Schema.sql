@@ -1,5 +1,6 @@
 -- The suite's database schema: every table and column that the parts read or write, with SQL
--- Server types. Keys are named as DatabaseUtils.GetIdFieldName derives them from the table name.
+-- Server types. Keys are named as DatabaseUtils.GetIdFieldName derives them from the table name,
+-- except the key ID of HicapsFunds and HicapsProvider, as TableDescription names it.
 -- IPAddresses is created by Udp.clsUDP itself. Batches are separated by GO lines.
 
 CREATE TABLE [dbo].[AppointmentTypes] (
@@ -852,5 +853,26 @@ CREATE TABLE [dbo].[MedicareItems] (
     [ItemNo] [nvarchar](20) NULL,
     [Description] [nvarchar](max) NULL,
     CONSTRAINT [PK_MedicareItems] PRIMARY KEY CLUSTERED ([MedicareItemID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[HicapsFunds] (
+    [ID] [uniqueidentifier] NOT NULL,
+    [FundName] [nvarchar](100) NULL,
+    CONSTRAINT [PK_HicapsFunds] PRIMARY KEY CLUSTERED ([ID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[HicapsProvider] (
+    [ID] [uniqueidentifier] NOT NULL,
+    [ProviderName] [nvarchar](100) NULL,
+    CONSTRAINT [PK_HicapsProvider] PRIMARY KEY CLUSTERED ([ID] ASC)
+)
+GO
+
+CREATE TABLE [dbo].[Stocktakes] (
+    [StocktakeID] [uniqueidentifier] NOT NULL,
+    [DatePerformed] [datetime] NULL,
+    CONSTRAINT [PK_Stocktakes] PRIMARY KEY CLUSTERED ([StocktakeID] ASC)
 )
 GO

@@ -74,7 +74,7 @@ Public Class TableDescription
       .Add(New TableDescription("ShiftSets", "ShiftSetID", "Name"))
       .Add(New TableDescription("SmtpServers", "SmtpServerID", "ServerName"))
       .Add(New TableDescription("Sounds", "SoundsID", "Name"))
-      .Add(New TableDescription("Stocktakes", "StocktakeID", "'Date performed ' + DatePerformed"))
+      .Add(New TableDescription("Stocktakes", "StocktakeID", "'Date performed ' + LEFT(CONVERT(VARCHAR, DatePerformed, 120), 20)"))
       .Add(New TableDescription("Suppliers", "SupplierID", "Name"))
       .Add(New TableDescription("Tables", "TableID", "Name"))
       .Add(New TableDescription("Tags", "TagID", "TagName"))
@@ -87,7 +87,7 @@ Public Class TableDescription
     ' Tables absent from the list give Nothing without running a query.
     If Not _tablesWithDescription.ContainsKey(tableName) Then Return Nothing
     Dim idFieldNames = GetIdFieldNames(tableName)
-    Return GetDescriptor(idFieldNames(0), id1, idFieldNames(1), id2)
+    Return GetDescriptor(idFieldNames(0), id1, idFieldNames(1), id2, tableName)
   End Function
 
   Public Shared Function GetIdFieldNames(tableName As String) As List(Of String)
@@ -100,10 +100,11 @@ Public Class TableDescription
   End Function
 
   Public Shared Function GetDescriptor(columnName As String, id1 As Object, Optional columnName2 As Object = Nothing,
-                                          Optional id2 As Object = Nothing) As String
+                                          Optional id2 As Object = Nothing, Optional tableName As String = Nothing) As String
     InitTableDescriptions()
-    ' Matched by column names only, not by table name.
-    Dim row = _tableDescriptions.FirstOrDefault(Function(td1) td1.FieldName1 = columnName And td1.FieldName2 = columnName2)
+    ' Matched by table name when one is given (HicapsFunds and HicapsProvider share the key ID),
+    ' otherwise by column names only.
+    Dim row = _tableDescriptions.FirstOrDefault(Function(td1) If(tableName Is Nothing, td1.FieldName1 = columnName And td1.FieldName2 = columnName2, td1._tableName = tableName))
     If row Is Nothing Then Return Nothing
     ' Ids are written as quoted SQL literals, with embedded quotes doubled, e.g. O'Brien becomes
     ' 'O''Brien'.

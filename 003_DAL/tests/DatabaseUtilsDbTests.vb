@@ -118,6 +118,11 @@ Public Class DatabaseUtilsDbTests
         ExecuteNonQuery($"INSERT INTO Shifts (ShiftID, ShiftName) VALUES ('{shift}', 'Early')")
         ExecuteNonQuery($"INSERT INTO Dictionaries (DictionaryID, Name) VALUES ('{dictionary}', 'Knee')")
         Assert.Equal(("Knee brace", "Early", "Knee"), (d("Products", product.ProductID), d("Shifts", shift), d("Dictionaries", dictionary)))
+        Dim fund = Guid.NewGuid(), provider = Guid.NewGuid(), stocktake = Guid.NewGuid()
+        ExecuteNonQuery($"INSERT INTO HicapsFunds (ID, FundName) VALUES ('{fund}', 'Fund')")
+        ExecuteNonQuery($"INSERT INTO HicapsProvider (ID, ProviderName) VALUES ('{provider}', 'Dr Lee')")
+        ExecuteNonQuery($"INSERT INTO Stocktakes (StocktakeID, DatePerformed) VALUES ('{stocktake}', '2024-03-05 01:02:03')")
+        Assert.Equal(("Fund", "Dr Lee", "Date performed 2024-03-05 01:02:03"), (d("HicapsFunds", fund), d("HicapsProvider", provider), d("Stocktakes", stocktake)))
     End Sub
 
 End Class
