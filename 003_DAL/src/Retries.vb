@@ -3,7 +3,6 @@ Imports System.Threading
 Public Module Retries
   Private ReadOnly Rnd As New Random
   Private variability As Double = 0.1
-  Private last As Object = 0
 
   Public Sub DeadlockRetry(a As Action)
     Dim dyingMessage = "deadlocked"
@@ -57,18 +56,20 @@ Public Module Retries
       Try
         Return f.Invoke
       Catch ex As Exception
-        If ex.Message.Contains("deadlocked") Then
+        If ex.Message.Contains("deadlocked") AndAlso i < MaxTries Then
           Thread.Sleep(SleepTime)
           Continue While
         End If
         Throw
       End Try
     End While
-    ' After five deadlocked attempts this returns Nothing instead of throwing.
+    ' Not reached: the fifth deadlock is rethrown.
     Return Nothing
   End Function
 
   Public Function Debounce(func As Action, Optional milliseconds As Integer = 300) As Action
+    ' Each debounced action counts its own calls, so two of them never cancel each other.
+    Dim last As Integer = 0
     Return Sub()
              ' Each call takes a new number, and after the delay only the task holding the latest
              ' number runs func. A burst of calls therefore runs it once, milliseconds after the

@@ -41,7 +41,7 @@ Public Class RetriesTests
     End Sub
 
     <Fact>
-    Public Sub DeadlockRetryOfTReturnsTheValueOrNothingAfterFiveDeadlocks()
+    Public Sub DeadlockRetryOfTReturnsTheValueOrRethrowsTheFifthDeadlock()
         Dim tries = 0
         Dim f = Function()
                     tries += 1
@@ -49,7 +49,7 @@ Public Class RetriesTests
                     Return 7
                 End Function
         Assert.Equal(7, DeadlockRetry(Of Integer)(f))
-        Assert.Null(DeadlockRetry(Of Integer)(f))
+        Assert.Equal("deadlocked", Assert.Throws(Of Exception)(Function() DeadlockRetry(Of Integer)(f)).Message)
         Assert.Equal(7, tries)
         Assert.Throws(Of InvalidOperationException)(Sub() DeadlockRetry(Of Integer)(Function() {0}.Skip(1).First()))
     End Sub
@@ -68,6 +68,16 @@ Public Class RetriesTests
         d()
         Threading.Thread.Sleep(600)
         Assert.Equal(2, count)
+    End Sub
+
+    <Fact>
+    Public Sub DebouncedActionsDoNotCancelEachOther()
+        Dim counts = {0, 0}
+        Dim d1 = Debounce(Sub() counts(0) += 1, 100), d2 = Debounce(Sub() counts(1) += 1, 100)
+        d1()
+        d2()
+        Threading.Thread.Sleep(500)
+        Assert.Equal({1, 1}, counts)
     End Sub
 
 End Class
