@@ -114,8 +114,9 @@ Public Module StringProcessing
   Public Function TextToRtf(s As String) As String
     Dim s1 = If(s Is Nothing, "", s)
     Dim nl = $"\par{vbCrLf}"
-    ' Only CRLF pairs become paragraph breaks; a lone LF stays as is.
-    Dim s2 = s1.Trim?.Replace(vbCrLf, nl)
+    ' Only CRLF pairs become paragraph breaks; a lone LF stays as is. Backslashes and braces are
+    ' RTF's own, so they are escaped first.
+    Dim s2 = s1.Trim?.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}").Replace(vbCrLf, nl)
     Return "{\rtf1\ansi\deff0{\fonttbl{\f0\fnil\fcharset0 Microsoft Sans Serif;}}" _
     & "\n\viewkind4\uc1\pard\lang1033\f0\fs16 " _
     & s2 _

@@ -61,6 +61,7 @@ Public Class StringProcessingTests
         Assert.StartsWith("{\rtf1\ansi", rtf)
         Assert.EndsWith("\fs16 a\par" & vbCrLf & "b" & vbLf & "c\par\n}", rtf)
         Assert.EndsWith("\fs16 \par\n}", TextToRtf(Nothing))
+        Assert.EndsWith("\fs16 C:\\a\{b\}\par\n}", TextToRtf("C:\a{b}"))
     End Sub
 
 End Class
