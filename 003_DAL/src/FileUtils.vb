@@ -410,14 +410,15 @@ Public Module FileUtils
 				End With
 			End If
 
-			' Get output from the process
-			If captureOutput Then output = p.StandardOutput.ReadToEnd()
+			' Get output from the process as it comes, so the wait below still ends a process that hangs
+			Dim reading = If(captureOutput, p.StandardOutput.ReadToEndAsync(), Nothing)
 
 			' Enforce max wait time
 			If Not p.WaitForExit(CInt(maxWaitMs)) Then
 				p.Kill()
 				Throw New Exception("Process timed out")
 			End If
+			If captureOutput Then output = reading.Result
 
 		End Using
 
@@ -495,13 +496,12 @@ Public Module FileUtils
     ''' </summary>
     Public Function BytesToString(b As Long) As String
         Dim order As Integer = 0
-        Dim size As Long = b
-        ' Uses > and not >=, so exactly 1024 stays "1024.0 Bytes". Example: 1536 gives order 1,
-        ' and CLng(1.5) rounds to 2, giving "2.0 KB". Size is a whole number, so the decimal is
-        ' always .0. An order above 4 gets no unit.
+        Dim size As Double = b
+        ' Uses > and not >=, so exactly 1024 stays "1024.0 Bytes". Example: 1536 gives order 1
+        ' and "1.5 KB". An order above 4 gets no unit.
         While size > 1024
             order += 1
-            size = CLng(b / Math.Pow(1024, order))
+            size = b / Math.Pow(1024, order)
         End While
 
         Dim suffix As String = ""
@@ -650,8 +650,10 @@ Public Module FileUtils
 
         ' An unknown service has no key, and the function gives Nothing.
         If k Is Nothing Then Return Nothing
-        Dim exepath As String = k.GetValue("ImagePath").ToString()
+        Dim exepath As String = k.GetValue("ImagePath")?.ToString()
         k.Close()
+        ' A service without an ImagePath value names no executable either.
+        If exepath Is Nothing Then Return Nothing
 
         ' If `exepath` was quoted, Unquote it. The exit the command line args.
         If exepath.StartsWith("""") Then
@@ -699,7 +701,8 @@ Public Module FileUtils
 
     Private Function VersionToInt(version As String) As Long
         ' A missing version, or one with no dot, counts as 0. It is never greater than any other
-        ' version.
+        ' version. Missing parts count as 0, text after a part's number is ignored, and each part
+        ' may reach 65535, as in a file version.
         If String.IsNullOrWhiteSpace(version) Then
             Return 0
         ElseIf Not version.Contains(".") Then
@@ -710,7 +713,7 @@ Public Module FileUtils
 
         Dim intVer As Long = 0
         For v = 0 To 3
-            intVer += CType(CType(ver(v), Integer) * (256 ^ (3 - v)), Long)
+            intVer += CType(If(v < ver.Length, Val(ver(v)), 0) * (65536 ^ (3 - v)), Long)
         Next
 
         Return intVer

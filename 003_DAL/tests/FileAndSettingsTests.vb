@@ -71,6 +71,9 @@ Public Class FileAndSettingsTests
         Assert.Equal("Process timed out", Assert.Throws(Of Exception)(Function() ExecHiddenProcess(slow, maxWaitMs:=200)).Message)
         Threading.Thread.Sleep(1500)
         Assert.False(IO.File.Exists(marker))
+        Dim sw = Stopwatch.StartNew()
+        Assert.Throws(Of Exception)(Function() ExecHiddenProcess(New ProcessStartInfo("sh", "-c ""echo hi; sleep 3"""), True, 200))
+        Assert.InRange(sw.ElapsedMilliseconds, 0L, 2000L)
     End Sub
 
 End Class

@@ -2,7 +2,7 @@ Public Class FileUtilsTests
 
     <Theory>
     <InlineData(1024L, "1024.0 Bytes")>
-    <InlineData(1536L, "2.0 KB")>
+    <InlineData(1536L, "1.5 KB")>
     <InlineData(3145728L, "3.0 MB")>
     <InlineData(5368709120L, "5.0 GB")>
     <InlineData(2199023255552L, "2.0 TB")>
@@ -17,6 +17,9 @@ Public Class FileUtilsTests
     <InlineData("1.0.0.0", "0.255.255.255", True)>
     <InlineData("", "0.0.0.1", False)>
     <InlineData("0.0.0.1", "5", True)>
+    <InlineData("1.2.3", "1.2", True)>
+    <InlineData("6.1.7601.17514 (win7sp1_rtm.101119-1850)", "6.1.7601.17513", True)>
+    <InlineData("1.0.1.0", "1.0.0.300", True)>
     Public Sub VersionGreaterComparesNumerically(v1 As String, v2 As String, expected As Boolean)
         Assert.Equal(expected, VersionGreater(v1, v2))
     End Sub
