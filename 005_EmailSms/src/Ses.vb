@@ -155,8 +155,10 @@ Public Class Ses
             Dim ss As SystemSettings = SystemSettings.GetCachedSystemSettings(10)
             Dim url As String = String.Format(UrlGetList, ss.PracticeID)
             Dim items As List(Of SesItem)
-            ' The loop ends only when a fetch returns no items, so each processed item has to be
-            ' deleted from the service to keep it out of the next fetch.
+            Dim deleteFailed As Boolean = False
+            ' The loop ends when a fetch returns no items, so each processed item has to be
+            ' deleted from the service to keep it out of the next fetch. An item whose delete
+            ' failed would come back in every fetch, so the loop also ends after that batch.
             Do
                 items = DAL.Http.GetList(Of SesItem)(url)
                 ' A new reporter is created for each fetched batch, sized to that batch's item
@@ -177,14 +179,14 @@ Public Class Ses
                         ' Deletion comes after the status update and bounce handling. If
                         ' UpdateEsiStatus throws, the whole run stops at the outer Catch before
                         ' this item is deleted.
-                        DeleteItem(si)
+                        If Not DeleteItem(si) Then deleteFailed = True
                         _progressReporter.IncrementProgress()
                     Next
                     ' The message row is saved and notified once per MessageId, after all of its
                     ' events have been applied.
                     SaveAndNotifyEsiChanges(esi)
                 Next
-            Loop Until items.Count = 0
+            Loop Until items.Count = 0 OrElse deleteFailed
         Catch ex As Exception
             Config.ReportError("Ses - CheckForAndApplyUpdates", ex, Nothing)
         Finally
@@ -285,17 +287,19 @@ Public Class Ses
                 End Sub)
         Next
     End Sub
-    Private Shared Sub DeleteItem(item As SesItem)
-        If item Is Nothing Then Exit Sub
+    Private Shared Function DeleteItem(item As SesItem) As Boolean
+        If item Is Nothing Then Exit Function
         Try
             ' The service identifies an item by practice and timestamp, not by MessageId. For
             ' example, practice "P1" and timestamp 1500 give ".../ses/P1/1500".
             Dim url As String = String.Format(UrlDeleteItem, item.PracticeId, item.Timestamp)
             DAL.Http.Delete(url)
+            Return True
         Catch errEx As Exception
             Config.ReportError("Ses-DeleteItem", errEx, {String.Format("MessageId: {0}", item.MessageId)})
+            Return False
         End Try
-    End Sub
+    End Function
 #End Region 'Methods
 
 End Class

@@ -116,4 +116,15 @@ Public Class SesTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CheckForAndApplyUpdates_DeleteFails_EndsAfterTheBatch_ItemStaysQueued()
+        Dim esi = NewSentItem(), i = Item(esi.MessageId, "delivery", 100)
+        ' The queue finds its item by "timestamp"; Ses reads names in any case, takes "Timestamp" and deletes nothing (404).
+        i("Timestamp") = T0 + 1
+        Queue(i)
+        Assert.True(Threading.Tasks.Task.Run(Sub() Call New Ses().CheckForAndApplyUpdates()).Wait(30000))
+        Assert.Equal({"Sent", "Delivered"}, EmailSmsItem.GetOneById(esi.EmailSmsItemID).GetStatusLog().Select(Function(s) s.Status))
+        Assert.Single(Queued())
+    End Sub
+
 End Class
