@@ -211,11 +211,11 @@ Public Class Sms
     End Function
 
     ''' <summary>
-    ''' Counts one SMS per started block of 160 characters. Exactly 160 characters counts as 2 and
+    ''' Counts one SMS per started block of 160 characters. Exactly 160 characters counts as 1 and
     ''' an empty message counts as 0. A Nothing message throws.
     ''' </summary>
     Public Shared Function GetNumberOfSmsS(message As String) As Integer
-        Dim numberOfSms As Integer = CInt((Math.Floor(CDbl(message.Length/160)) + 1))
+        Dim numberOfSms As Integer = CInt(Math.Ceiling(message.Length / 160))
         If message.Length = 0 Then numberOfSms = 0
         Return numberOfSms
     End Function

@@ -74,7 +74,7 @@ Public Class SmsTests
 
     <Fact>
     Public Sub NumberOfSmsS_OnePerStarted160Characters_DescriptionCountsBoth()
-        Assert.Equal({0, 1, 1, 2, 3}, {"", "a", New String("a"c, 159), New String("a"c, 160), New String("a"c, 320)}.Select(AddressOf Sms.GetNumberOfSmsS))
+        Assert.Equal({0, 1, 1, 1, 2}, {"", "a", New String("a"c, 159), New String("a"c, 160), New String("a"c, 320)}.Select(AddressOf Sms.GetNumberOfSmsS))
         Assert.Equal("1 character (1 SMS)", Sms.GetSmsDescription("a"))
         Assert.Equal("170 characters (2 SMSs)", Sms.GetSmsDescription(New String("a"c, 170)))
         Assert.Equal("0 characters (0 SMSs)", Sms.GetSmsDescription(""))
