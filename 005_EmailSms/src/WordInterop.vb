@@ -65,11 +65,13 @@ Partial Public Class WordInterop
                                     ByVal destination As String,
                                     docId As Long)
 
-        If Not File.Exists(documentTemplateFilename) Then
-            Throw New Exception("Document Template missing.")
-        End If
-
+        Dim appWord As Microsoft.Office.Interop.Word._Application = Nothing
         Try
+            ' Inside the Try: thrown on this thread and not caught, it would end the process.
+            If Not File.Exists(documentTemplateFilename) Then
+                Throw New Exception("Document Template missing.")
+            End If
+
             ' The document is first saved to a temp folder under the destination's file name
             ' and only moved there at the end. If the destination already exists, File.Move
             ' throws and the failure comes back through MergeError.
@@ -79,7 +81,7 @@ Partial Public Class WordInterop
             File.SetAttributes(documentTemplateFilename, FileAttributes.Normal)
 
             'Launch a new instance of the word
-            Dim appWord As Microsoft.Office.Interop.Word._Application = New Microsoft.Office.Interop.Word.Application
+            appWord = New Microsoft.Office.Interop.Word.Application
             appWord.Visible = False
 
             'Open the template document
@@ -148,6 +150,16 @@ Partial Public Class WordInterop
             Config.ReportError("WordInterop - CreateMergedDocument - User NOT notified Word is needed", ex)
 
             MergeError = New Exception("Word Merge Error. Is Microsoft Word installed?", ex)
+        Finally
+            ' Still set only after a failure (the end of the Try quits Word and clears it): quit Word unsaved, or it stays running hidden with its documents open.
+            If appWord IsNot Nothing Then
+                Try
+                    appWord.NormalTemplate.Saved = True
+                    appWord.Quit(False)
+                Catch ex As COMException
+                    'Word has gone already
+                End Try
+            End If
         End Try
     End Sub
 

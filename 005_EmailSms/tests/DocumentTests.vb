@@ -1,6 +1,7 @@
 Imports System.Drawing
 Imports System.IO.Compression
 Imports System.Xml.Linq
+Imports Word = Microsoft.Office.Interop.Word
 
 <Collection("services")>
 Public Class DocumentTests
@@ -110,12 +111,18 @@ Public Class DocumentTests
         Dim missing = NewTemplate("Gone", ".pdf"), leaflet = NewTemplate("Leaflet", ".txt"), broken = NewTemplate("Broken", ".docx")
         Assert.Equal("Document Template does not exist.", Assert.Throws(Of Exception)(Sub() Render(p.PatientID, Guid.Empty, missing)).Message)
         Assert.Empty(PatientDocument.GetList($"PatientID = '{p.PatientID}'"))
+        ' Gone when the merge starts: the merge thread reports it.
+        Dim interop As New WordInterop
+        interop.CreateMergedDocument(missing.FileName(), Path.Combine(Services.Data, "gone.docx"), 1)
+        Assert.Equal("Document Template missing.", interop.MergeError.InnerException.Message)
 
         File.WriteAllText(leaflet.FileName(), "x")
         File.WriteAllText(broken.FileName(), "not a Word document")
+        Dim running = Word._Application.Running
         Dim ex = Assert.Throws(Of Exception)(Sub() Render(p.PatientID, Guid.Empty, leaflet, broken))
         Assert.Equal({"Unable to merge Broken", "Word Merge Error. Is Microsoft Word installed?"}, {ex.Message, ex.InnerException.Message})
         Assert.Equal({"Leaflet"}, PatientDocument.GetList($"PatientID = '{p.PatientID}'").Select(Function(d) d.Name))
+        Assert.Equal(running, Word._Application.Running) ' Word quit
     End Sub
 
 End Class

@@ -25,11 +25,13 @@ namespace Microsoft.Office.Interop.Word
     public class _Application
     {
         internal readonly List<Document> Open = new List<Document>();
+        public static int Running; // instances made and not quit, as Word processes left running
+        public _Application() => System.Threading.Interlocked.Increment(ref Running);
         public bool Visible { get; set; }
         public Documents Documents => new Documents(this);
         public Document ActiveDocument => Open.LastOrDefault() ?? throw new COMException("This command is not available because no document is open.");
         public Template NormalTemplate { get; } = new Template();
-        public void Quit([Optional] ref object SaveChanges) => Open.Clear();
+        public void Quit([Optional] ref object SaveChanges) { Open.Clear(); System.Threading.Interlocked.Decrement(ref Running); }
     }
 
     public class Application : _Application { }
