@@ -172,7 +172,8 @@ Partial Public Class WordInterop
         Dim aShape As Microsoft.Office.Interop.Word.Shape = Nothing
         Try
             'First do the floating images (shapes)
-            For Each aShape In wrdDoc.Shapes
+            ' A copy of the list: deleting from the collection while enumerating it would skip the shape after each one deleted.
+            For Each aShape In wrdDoc.Shapes.Cast(Of Microsoft.Office.Interop.Word.Shape).ToList()
                 ' Pictures that are not linked have no LinkFormat and are left alone; http
                 ' links also stay linked.
                 If Not IsNothing(aShape.LinkFormat) Then

@@ -125,4 +125,20 @@ Public Class DocumentTests
         Assert.Equal(running, Word._Application.Running) ' Word quit
     End Sub
 
+    <Fact>
+    Public Sub RenderFromTemplatesIds_EmbedsEveryLinkedFloatingPicture()
+        Dim p = NewPatient("Eve", "Ito"), t = NewTemplate("Plan", ".docx"), pic = Path.Combine(Services.Data, "dot.png")
+        Using b As New Bitmap(8, 6)
+            b.Save(pic, Drawing.Imaging.ImageFormat.Png)
+        End Using
+        WriteDocx(t.FileName(), Text("Plan"))
+        Dim app As New Word.Application, d = app.Documents.Open(t.FileName())
+        For i = 1 To 3
+            d.Shapes.AddPicture(pic, True, False) ' linked only
+        Next
+        d.SaveAs(t.FileName())
+        app.Quit()
+        Assert.Equal({"Plan", ".png 67 x 200", ".png 8 x 6", ".png 8 x 6", ".png 8 x 6"}, ReadDocx(Render(p.PatientID, Guid.Empty, t)(0).GetFileName()))
+    End Sub
+
 End Class

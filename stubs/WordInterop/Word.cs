@@ -283,7 +283,16 @@ namespace Microsoft.Office.Interop.Word
     {
         readonly _Document _doc;
         internal Shapes(_Document doc) { _doc = doc; }
-        public IEnumerator GetEnumerator() => _doc.Body.Descendants(_Document.WP + "anchor").Select(x => new Shape(_doc, x)).ToList().GetEnumerator();
+        // As Word's, live and in z-order (a new picture on top, last), the enumerator moving by index: deleting the current shape moves the next into its place.
+        public IEnumerator GetEnumerator()
+        {
+            for (var i = 0; ; i++)
+            {
+                var shapes = _doc.Body.Descendants(_Document.WP + "anchor").OrderBy(x => (long?)x.Attribute("relativeHeight") ?? 0).ToList();
+                if (i >= shapes.Count) yield break;
+                yield return new Shape(_doc, shapes[i]);
+            }
+        }
 
         public Shape AddPicture(string FileName, [Optional] ref object LinkToFile, [Optional] ref object SaveWithDocument, [Optional] ref object Left, [Optional] ref object Top,
             [Optional] ref object Width, [Optional] ref object Height, [Optional] ref object Anchor) =>
