@@ -203,9 +203,12 @@ namespace Imaging
             try
             {
                 blnShowToolButtons = _blnShowToolButtons;
+                // A view limited to some of the images (one, the initial, the others, the first few) is changed too.
+                bool _ImageChanged = !(m_PatientID.Equals(PatientID) & m_ImageTypeID.Equals(ImageTypeID)) | exceptInitial | initialOnly | remaining | !oneImageID.Equals(System.Guid.Empty);
                 exceptInitial = false;
                 initialOnly = false;
-                bool _ImageChanged = !(m_PatientID.Equals(PatientID) & m_ImageTypeID.Equals(ImageTypeID));
+                remaining = false;
+                oneImageID = System.Guid.Empty;
                 m_PatientID = PatientID;
                 m_ImageTypeID = ImageTypeID;
                 if (Operators.CompareString(SQLConnectionString, "", false) != 0)
@@ -254,13 +257,16 @@ namespace Imaging
             blnShowToolButtons = _blnShowToolButtons;
             exceptInitial = false;
             initialOnly = false;
+            remaining = false;
+            oneImageID = System.Guid.Empty;
             m_PatientID = PatientID;
             m_ImageTypeID = ImageTypeID;
             m_ImageID = ImageID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is null)
-                    GetData();
+                if (ds.Tables["Images"] is not null)
+                    ds.Tables["Images"].Clear();
+                GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
                 daPatientsDisplayImageTypes.Fill(ds, "PatientsDisplayImageTypes");
@@ -297,11 +303,13 @@ namespace Imaging
             blnShowToolButtons = _blnShowToolButtons;
             exceptInitial = false;
             initialOnly = false;
+            remaining = false;
             oneImageID = ImageID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is null)
-                    GetData();
+                if (ds.Tables["Images"] is not null)
+                    ds.Tables["Images"].Clear();
+                GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
                 daPatientsDisplayImageTypes.Fill(ds, "PatientsDisplayImageTypes");
@@ -316,11 +324,13 @@ namespace Imaging
             blnShowToolButtons = _blnShowToolButtons;
             exceptInitial = false;
             initialOnly = false;
+            remaining = false;
             oneImageID = ImageID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is null)
-                    GetData();
+                if (ds.Tables["Images"] is not null)
+                    ds.Tables["Images"].Clear();
+                GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
                 daPatientsDisplayImageTypes.Fill(ds, "PatientsDisplayImageTypes");
@@ -335,14 +345,16 @@ namespace Imaging
             blnShowToolButtons = _blnShowToolButtons;
             exceptInitial = false;
             initialOnly = false;
+            remaining = false;
             oneImageID = ImageID;
             m_PatientID = PatientID;
             m_ImageTypeID = ImageTypeID;
             m_ImageID = ImageID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is null)
-                    GetData();
+                if (ds.Tables["Images"] is not null)
+                    ds.Tables["Images"].Clear();
+                GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
                 daPatientsDisplayImageTypes.Fill(ds, "PatientsDisplayImageTypes");
@@ -358,13 +370,15 @@ namespace Imaging
             exceptInitial = false;
             initialOnly = false;
             remaining = true;
+            oneImageID = System.Guid.Empty;
             remainingimagecount = numberofremainingimages;
             m_PatientID = PatientID;
             m_ImageTypeID = ImageTypeID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is null)
-                    GetData();
+                if (ds.Tables["Images"] is not null)
+                    ds.Tables["Images"].Clear();
+                GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
                 daPatientsDisplayImageTypes.Fill(ds, "PatientsDisplayImageTypes");
@@ -387,6 +401,9 @@ namespace Imaging
             blnShowToolButtons = _blnShowToolButtons;
             PositionAndSizeObjects();
             initialOnly = true;
+            exceptInitial = false;
+            remaining = false;
+            oneImageID = System.Guid.Empty;
             m_PatientID = PatientID;
             m_ImageTypeID = ImageTypeID;
             ds.Dispose();
@@ -415,6 +432,9 @@ namespace Imaging
             blnShowToolButtons = _blnShowToolButtons;
             PositionAndSizeObjects();
             exceptInitial = true;
+            initialOnly = false;
+            remaining = false;
+            oneImageID = System.Guid.Empty;
             m_PatientID = PatientID;
             m_ImageTypeID = ImageTypeID;
             ds.Dispose();

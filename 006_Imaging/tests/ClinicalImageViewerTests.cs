@@ -122,6 +122,30 @@ namespace Imaging.Tests
         }
 
         [Fact]
+        public void ShowImageForms_OnAReusedViewer_ShowOnlyTheirOwnImages()
+        {
+            var (p1, t1, a) = Seed(3);
+            var (p2, t2, b) = Seed(2);
+            var v = new Viewer();
+            v.ShowImageInitialOnly(p1, t1);
+            v.ShowImageExceptInitial(p1, t1);
+            Assert.Equal(new[] { a[1], a[2] }, Shown(v));
+            v.ShowImageRemainingImages(p1, t1, 1);
+            Assert.Equal(new[] { a[0] }, Shown(v));
+            v.ShowImage(p2, t2, b[0], 0);
+            Assert.Equal(b, Shown(v));
+            Assert.Equal(b[0], v.getCurrentImage());
+            v.ShowImage(a[1], true);
+            Assert.Equal(new[] { a[1] }, Shown(v));
+            v.ShowImage(b[1], 0);
+            Assert.Equal(new[] { b[1] }, Shown(v));
+            v.ShowImage(a[2], p1, t1);
+            Assert.Equal(new[] { a[2] }, Shown(v));
+            v.ShowImage(p1, t1);
+            Assert.Equal(a, Shown(v));
+        }
+
+        [Fact]
         public void NoImages_ShowsNoTypeError_AndExceptInitialShowsNoSubsequent()
         {
             var (patient, type, _) = Seed(1);
