@@ -327,17 +327,30 @@ namespace Imaging.Tests
             File.Delete(path);
         }
 
-        [Fact]
-        public void RegionOfInterest_StretchesTheRegionsBrightnessOverTheImage()
+        [Theory]
+        [InlineData(40, PixelFormat.Format24bppRgb)]
+        [InlineData(41, PixelFormat.Format24bppRgb)]  // rows of 123 bytes, padded to 124
+        [InlineData(40, PixelFormat.Format32bppArgb)]
+        public void RegionOfInterest_StretchesTheRegionsBrightnessOverTheImage(int w, PixelFormat format)
         {
-            var bm = new Bitmap(40, 40, PixelFormat.Format24bppRgb);
-            for (int x = 0; x < 40; x++)
+            var bm = new Bitmap(w, 40, format);
+            for (int x = 0; x < w; x++)
                 for (int y = 0; y < 40; y++) bm.SetPixel(x, y, Color.FromArgb(100 + x, 100 + x, 100 + x));
             new Imaging.RegionOfInterest(new Point(10, 10), new Point(20, 10), new Point(20, 20), new Point(10, 20)).ApplyContrastToImageUsingROI(ref bm, Guid.Empty);
             Assert.InRange(bm.GetPixel(10, 15).R, 0, 13);     // 110 and below: black
             Assert.InRange(bm.GetPixel(20, 15).R, 242, 255);  // 120 and above: white
             Assert.Equal(0, bm.GetPixel(0, 0).R);
             Assert.InRange(bm.GetPixel(15, 30).R, 100, 140);  // the middle stays grey
+            for (int y = 0; y < 40; y++)
+                Assert.Equal(Color.FromArgb(255, 255, 255).ToArgb(), bm.GetPixel(w - 1, y).ToArgb());
+        }
+
+        [Fact]
+        public void RegionOfInterest_ThatFails_LeavesTheBitmapUnlocked()
+        {
+            var bm = new Bitmap(40, 40, PixelFormat.Format8bppIndexed);  // one byte a pixel: the last pixel's green and red lie past the end
+            new Imaging.RegionOfInterest(new Point(10, 10), new Point(39, 10), new Point(39, 39), new Point(10, 39)).ApplyContrastToImageUsingROI(ref bm, Guid.Empty);
+            bm.UnlockBits(bm.LockBits(new Rectangle(0, 0, 40, 40), ImageLockMode.ReadOnly, bm.PixelFormat));
         }
     }
 }

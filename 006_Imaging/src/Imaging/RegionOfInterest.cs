@@ -54,6 +54,7 @@ namespace Imaging.Imaging
 			Point leftPoint = default(Point);
 			Point rightPoint = default(Point);
 			Point bottomPoint = default(Point);
+			System.Drawing.Imaging.BitmapData bd = null;
 
 			try {
 				if (bm == null)
@@ -68,7 +69,7 @@ namespace Imaging.Imaging
 				}
 
 				Rectangle r1 = new Rectangle(0, 0, bm.Width, bm.Height);
-				System.Drawing.Imaging.BitmapData bd = bm.LockBits(r1, System.Drawing.Imaging.ImageLockMode.ReadWrite, bm.PixelFormat);
+				bd = bm.LockBits(r1, System.Drawing.Imaging.ImageLockMode.ReadWrite, bm.PixelFormat);
 				IntPtr ptr = bd.Scan0;
 				int bytes = (int)System.Math.Round(bd.Stride * (bm.Height * 1.0));
 				byte[] rgbValues = new byte[bytes - 1 + 1];
@@ -242,6 +243,8 @@ namespace Imaging.Imaging
 				double leftSlope = 0, rightSlope = 0;
 				double leftStartX = 0, leftStartY = 0, rightStartX = 0, rightStartY = 0;
 				int intStride = bd.Stride;
+				//bytes of a pixel: 3 in a 24-bit image, 4 in a 32-bit one
+				int bpp = Image.GetPixelFormatSize(bm.PixelFormat) / 8;
 				double Brightness = 0;
 				int blue = 0, green = 0, red = 0;
 
@@ -286,7 +289,7 @@ namespace Imaging.Imaging
 					int xRx = checked((int)System.Math.Round(xR));
 					for (int k = xLx; k <= xRx; k++)
 					{
-						int pixelIndex = checked(rowOffset + 3 * k);
+						int pixelIndex = checked(rowOffset + bpp * k);
 						blue = rgbValues[pixelIndex];
 						green = rgbValues[pixelIndex + 1];
 						red = rgbValues[pixelIndex + 2];
@@ -330,9 +333,11 @@ namespace Imaging.Imaging
 				float[] ArrRGB = new float[4];
 				float[] vRGB = new float[4];
 
-				int glen = rgbValues.Length;
-				for (int x0 = 0; x0 <= glen - 1; x0 = x0 + 3)
+				//each pixel of each row; a row's padding up to the stride holds none
+				int glen = bm.Width * bm.Height;
+				for (int p = 0; p <= glen - 1; p++)
 				{
+					int x0 = p / bm.Width * intStride + p % bm.Width * bpp;
 					try {
 						blue = rgbValues[x0];
 						green = rgbValues[x0 + 1];
@@ -515,6 +520,11 @@ namespace Imaging.Imaging
 				else {
 					functionReturnValue = true;
 				}
+			}
+			finally {
+				//release the bitmap when an exception left it locked
+				if (bd != null)
+					bm.UnlockBits(bd);
 			}
 
 			return functionReturnValue;
