@@ -138,6 +138,7 @@ namespace Imaging
             }
             catch (Exception)
             {
+                throw;
             }
         }
 
@@ -624,6 +625,7 @@ namespace Imaging
 
                 if (conSLDB.State == System.Data.ConnectionState.Open)
                     conSLDB.Close();
+                throw;
             }
         }
 

@@ -281,6 +281,16 @@ namespace Imaging.Tests
         }
 
         [Fact]
+        public void SaveChanges_ThatTheDatabaseRejects_Throws()
+        {
+            var (patient, type, ids) = Seed(1);
+            var v = new Viewer();
+            v.ShowImage(patient, type);
+            Scalar("UPDATE Images SET Rotation = 90 WHERE ImageID = @p0", ids[0]);
+            Assert.Throws<DBConcurrencyException>(() => v.ChangeReviewedState());
+        }
+
+        [Fact]
         public void DeleteAllPoints_AndBuildMeasurementsTable_WorkOnTheCurrentImage()
         {
             var (patient, type, ids) = Seed(2);
