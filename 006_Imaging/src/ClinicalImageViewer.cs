@@ -95,11 +95,12 @@ namespace Imaging
                 this.Refresh();
 
 				ImageEdit.StartInfo.FileName = Editor;
-				ImageEdit.StartInfo.Arguments = ImageFilename;
+				ImageEdit.StartInfo.Arguments = "\"" + ImageFilename + "\"";
 				ImageEdit.StartInfo.Verb = "Open";
 				ImageEdit.Start();
 				while (!ImageEdit.HasExited)
 					System.Threading.Thread.Sleep(100);
+				ImageEdit.Dispose();
 
 				bm = new Bitmap(ImageFilename);
 				originalBm = bm;
@@ -123,6 +124,7 @@ namespace Imaging
 				}
 			}
 			catch (Exception ex) {
+				ErrorSender.SendError("ClinicalImageViewer - mnu_ResetROIContrast_Click", ex);
 			}
 		}
 
@@ -164,6 +166,7 @@ namespace Imaging
 				conSLDB.Close();
 			}
 			catch (Exception ex) {
+				conSLDB.Close();
 				Interaction.MsgBox("Error deleting points: " + ex.Message, MsgBoxStyle.OkOnly);
 			}
 

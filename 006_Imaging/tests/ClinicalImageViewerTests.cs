@@ -291,6 +291,24 @@ namespace Imaging.Tests
         }
 
         [Fact]
+        public void EditImage_PassesThePathWithSpacesAsOneArgument()
+        {
+            var (patient, type, ids) = Seed(1);
+            string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + " a b"), editor = Path.Combine(dir, "edit.sh"), image = Path.Combine(dir, "x y.png");
+            Directory.CreateDirectory(dir);
+            File.Copy(Path.Combine(Images, ids[0] + ".png"), image);
+            File.WriteAllText(editor, "#!/bin/sh\nprintf %s \"$1\" > \"$0.out\"\n");
+            System.Diagnostics.Process.Start("chmod", "+x '" + editor + "'").WaitForExit();
+            var v = new Viewer();
+            v.ShowImage(patient, type);
+            v.Get<DataSet>("dsLocal").Tables["ImageEditing"].Rows[0][0] = editor;
+            typeof(ClinicalImageViewer).GetField("ImageFilename", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(v, image);
+            v.EditImage();
+            Assert.Equal(image, File.ReadAllText(editor + ".out"));
+            Directory.Delete(dir, true);
+        }
+
+        [Fact]
         public void DeleteAllPoints_AndBuildMeasurementsTable_WorkOnTheCurrentImage()
         {
             var (patient, type, ids) = Seed(2);
