@@ -78,7 +78,7 @@ Public Class PaymentTests
             j.Save()
         Next
         l.RefreshPaidAmount()
-        Assert.Equal((50D, True), (l.PaidAmount, l.IsPayment()))
+        Assert.Equal((50D, False, True), (l.PaidAmount, l.Paid, l.IsPayment()))
         product.ProductType = "Service"
         product.Save()
         Assert.False(l.IsPayment())
@@ -86,6 +86,9 @@ Public Class PaymentTests
         LedgerPaymentJunction.GetListByLedgerId(l.LedgerID, "PaidAmount").First().SetPaymentID(newPayment)
         Assert.Equal((l.LedgerID, 20D), LedgerPaymentJunction.GetListByPaymentId(newPayment).Select(Function(j) (j.LedgerID, j.PaidAmount)).Single())
         Assert.Equal(2, LedgerPaymentJunction.GetListByLedgerId(l.LedgerID).Count)
+        l.Total = 50D
+        l.RefreshPaidAmount()
+        Assert.True(l.Paid)
     End Sub
 
 End Class

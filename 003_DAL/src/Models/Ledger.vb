@@ -62,7 +62,7 @@ Public Class Ledger
 
 #Region "Setters"
     Public Sub SetPaid()
-        Paid = (Total - PaidAmount) > 0
+        Paid = (Total - PaidAmount) <= 0
     End Sub
 
     ''' <summary>
