@@ -37,4 +37,23 @@ Public Class LockTests
         Lock.ReleaseLock(Type)
     End Sub
 
+    <Fact>
+    Public Sub ClaimOfALockAnotherProcessTookMeanwhileIsRefused()
+        Assert.True(Lock.GetLock(Type, Minute))
+        Lock.ReleaseLock(Type)
+        InitializeUserConnection(SqlUsers.SlApps.Workstation, False)
+        Using conn As New SqlClient.SqlConnection(UserConnectionString)
+            conn.Open()
+            Dim other = conn.BeginTransaction()
+            ExecuteNonQuery($"UPDATE Locks SET MachineName = 'another-host', Expires = {ToSqlQueryDate(GetServerTime(0).AddMinutes(1))} WHERE Name = '{Type}'", conn, other)
+            ' GetLock reads the lock open, then its claim waits on the row until the other claim is saved.
+            Dim mine = Threading.Tasks.Task.Run(Function() Lock.GetLock(Type, Minute))
+            Threading.Thread.Sleep(1000)
+            other.Commit()
+            Assert.False(mine.Result)
+        End Using
+        Assert.Equal("another-host", Row()("MachineName"))
+        ExecuteNonQuery($"UPDATE Locks SET Expires = '2000-01-01' WHERE Name = '{Type}'")
+    End Sub
+
 End Class

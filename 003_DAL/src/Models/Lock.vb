@@ -49,8 +49,8 @@ Public Class Lock
     End Sub
 
     ''' <summary>
-    ''' Creates the row if missing, claims it only if expired, then re-reads it. If another process
-    ''' saved its claim last, that process is the recorded holder and this returns False.
+    ''' Creates the row if missing, claims it only while it is still expired, then re-reads it. If
+    ''' another process claimed it first, this claim changes nothing and this returns False.
     ''' </summary>
     Public Shared Function GetLock(ByVal type As LockTypes,
                                    ByVal duration As TimeSpan) As Boolean
@@ -65,7 +65,12 @@ Public Class Lock
                 ' Expiry is compared with GetDate() in SQL, so it is based on server time rather
                 ' than local time.
                 .Expires = MyDateAndTime.GetServerTime(100) + duration
-                .Save(True)
+                Dim cmd As New SqlClient.SqlCommand($"UPDATE {TableName} SET MachineName = @MachineName, Pid = @Pid, Expires = @Expires WHERE LockID = @LockID AND Expires < GetDate()")
+                cmd.Parameters.AddWithValue("@MachineName", .MachineName)
+                cmd.Parameters.AddWithValue("@Pid", .Pid)
+                cmd.Parameters.AddWithValue("@Expires", .Expires)
+                cmd.Parameters.AddWithValue("@LockID", .LockID)
+                If DatabaseUtils.ExecuteNonQuery(cmd) = 0 Then Return False
             Catch
             End Try
         End With
