@@ -120,4 +120,25 @@ Public Class ModelCrudTests
         Assert.Equal((450, 0, 0), (unordered.Collection.Count, unordered.Take, unordered.TotalCount))
     End Sub
 
+    Public Class MaintenanceRow
+        Inherits ObjectCrud(Of MaintenanceRow)
+        Public Property MaintenanceID As Integer
+        Public Property ComputerName As String
+        Public Sub New()
+            MyBase.New("Maintenance")
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub NewRowOfAnIdentityTableIsUpdatedAndDeletedByItsGeneratedId()
+        Dim t = Guid.NewGuid().ToString("N")
+        Dim row As New MaintenanceRow With {.ComputerName = t}
+        row.Save()
+        row.ComputerName = "x" & t
+        row.Save()
+        Assert.Equal("x" & t, ExecuteScalarAsString($"SELECT ComputerName FROM Maintenance WHERE MaintenanceID = {row.MaintenanceID}"))
+        row.Delete()
+        Assert.Equal(0, ExecuteScalarAsInteger($"SELECT COUNT(*) FROM Maintenance WHERE ComputerName LIKE '%{t}'"))
+    End Sub
+
 End Class

@@ -137,9 +137,11 @@ Public Class ObjectCrud(Of T As New)
         Dim allFields As List(Of String) = GetAllFields()
         If ignoreRendavioFields Then allFields = allFields.Where(Function(f) Not f.Contains("Rendavio")).ToList()
         Dim idFieldName As String = DatabaseUtils.GetIdFieldName(_tableName)
+        Dim isIdentity As Boolean = False
         If idFieldName IsNot Nothing Then
             Dim nameOfIdDeclaredType As String = CallByName(Me, idFieldName, CallType.Get).GetType().Name
-            If nameOfIdDeclaredType = "Int32" Then allFields = allFields.Where(Function(f) f <> idFieldName).ToList()
+            isIdentity = nameOfIdDeclaredType = "Int32"
+            If isIdentity Then allFields = allFields.Where(Function(f) f <> idFieldName).ToList()
         End If
 
         Dim fieldNames As New List(Of String)
@@ -158,7 +160,13 @@ Public Class ObjectCrud(Of T As New)
         Dim fieldStr = String.Join(", ", fieldNames.ToArray)
         Dim query = $"INSERT INTO {_tableName} ({fieldStr}) VALUES ({paramStr})"
         cmd.CommandText = query
-        DatabaseUtils.ExecuteNonQuery(cmd)
+        If isIdentity Then
+            ' The database generates the id: it is read back so later saves and deletes find the row.
+            cmd.CommandText &= "; SELECT SCOPE_IDENTITY()"
+            CallByName(Me, idFieldName, CallType.Set, CInt(DeadlockRetry(Function() DatabaseUtils.ExecuteScalar(cmd))))
+        Else
+            DatabaseUtils.ExecuteNonQuery(cmd)
+        End If
     End Sub
 
     Private Function GetAllFields() As List(Of String)
