@@ -23,6 +23,14 @@ Public Class PayerSettingsTests
             Assert.Equal(("cus_1", "4242"), (stripe.Id, stripe.Card.Last4()))
             Dim eway = PatientEwaySettings.GetOne(p.PatientID, Guid.NewGuid())
             Assert.Equal(("tok", "Unknown", "xxxx", False), (eway.Token, eway.Name, eway.Last4(), eway.IsExpired()))
+            stripe.Card = Card("card_3", "5555555555554444", 2099)
+            stripe.Save()
+            eway.Token = "tok3"
+            eway.Save()
+            Assert.Equal(("4444", "tok3"), (PatientStripeSettings.GetOne(p.PatientID, Guid.Empty).Card.Last4(), PatientEwaySettings.GetOne(p.PatientID, Guid.Empty).Token))
+            stripe.ClearCard()
+            eway.ClearCard()
+            Assert.Equal((False, False), (PatientStripeSettings.GetOne(p.PatientID, Guid.Empty).IsCardSet(), PatientEwaySettings.GetOne(p.PatientID, Guid.Empty).IsSet()))
         Finally
             ExecuteNonQuery(Text.RegularExpressions.Regex.Match(schema, "CREATE TABLE \[dbo\]\.\[PatientPayerSettings\][\s\S]*?(?=\nGO)").Value)
         End Try

@@ -10,6 +10,7 @@ Namespace Models
         Public Property ExpiryMonth As Integer
         Public Property ExpiryYear As Integer
         Private ReadOnly _pps As PatientPayerSetting
+        Private _patient As Models.Patient
 
 
         ''' <summary>
@@ -74,7 +75,17 @@ Namespace Models
             End With
         End Sub
 
+        ''' <summary>
+        ''' Settings GetOne read from the patient, before the PatientPayerSettings table exists,
+        ''' are saved back to the patient record.
+        ''' </summary>
         Public Sub Save()
+            If Me._pps Is Nothing Then
+                Me._patient.EwaySettings = JsonConvert.SerializeObject(Me)
+                Me._patient.eWayToken = Me.Token
+                Me._patient.Save()
+                Return
+            End If
             With Me._pps
                 .Json = JsonConvert.SerializeObject(Me)
                 .Save(True)
@@ -104,7 +115,7 @@ Namespace Models
                 Return result
             Else
                 Dim patient = Models.Patient.GetOneById(patientId)
-                Dim result = New PatientEwaySettings()
+                Dim result = New PatientEwaySettings With {._patient = patient}
                 With result
                     .UpdateFromJson(patient.EwaySettings)
                     .Token = patient.eWayToken 'This may be redundant

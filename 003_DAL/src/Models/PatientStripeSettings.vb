@@ -75,6 +75,7 @@ Public Class PatientStripeSettings
     End Class
 
     Private ReadOnly _pps As PatientPayerSetting
+    Private _patient As Patient
 
     Public Function GetPatientPayerSettings() As PatientPayerSetting
         Return _pps
@@ -104,9 +105,15 @@ Public Class PatientStripeSettings
     End Sub
 
     ''' <summary>
-    ''' Only instances built from a PatientPayerSetting can save, because _pps is otherwise Nothing.
+    ''' Saves to the PatientPayerSetting, or, for settings GetOne read from the patient before that
+    ''' table exists, to the patient record.
     ''' </summary>
     Public Sub Save()
+        If _pps Is Nothing Then
+            _patient.StripeSettings = JsonConvert.SerializeObject(Me)
+            _patient.Save()
+            Return
+        End If
         With _pps
             ' Only the public properties Id, Name, Email and Card go into the JSON.
             .Json = JsonConvert.SerializeObject(Me)
@@ -134,7 +141,7 @@ Public Class PatientStripeSettings
             Return pss
         Else
             Dim pat = Patient.GetOneById(patientId)
-            Dim pss = New PatientStripeSettings()
+            Dim pss = New PatientStripeSettings With {._patient = pat}
             pss.UpdateFromJson(pat.StripeSettings)
             Return pss
         End If
