@@ -55,9 +55,11 @@ Public Class PayerSettingsTests
     <Fact>
     Public Sub UnexpiredListsCoverEveryAccountOfTheirType()
         Dim patient = Guid.NewGuid()
-        Dim s = PatientStripeSettings.GetOne(patient, NewAccount("stripe"))
-        s.Card = Card("expired", "1111", 2000)
-        s.Save()
+        For Each c In {("expired", 2000), ("live", 2099)}
+            Dim s = PatientStripeSettings.GetOne(patient, NewAccount("stripe"))
+            s.Card = Card(c.Item1, "1111", c.Item2)
+            s.Save()
+        Next
         NewAccount("stripe")
         For Each e In {("live", 99), ("old", 20)}
             Dim ew = PatientEwaySettings.GetOne(patient, NewAccount("eWay"))
@@ -66,7 +68,7 @@ Public Class PayerSettingsTests
             ew.ExpiryYear = e.Item2
             ew.Save()
         Next
-        Assert.Equal({"expired"}, PatientStripeSettings.GetUnexpiredListByPatientId(patient).Select(Function(x) x.Card.Id))
+        Assert.Equal({"live"}, PatientStripeSettings.GetUnexpiredListByPatientId(patient).Select(Function(x) x.Card.Id))
         Assert.Equal({"live"}, PatientEwaySettings.GetUnexpiredListByPatientId(patient).Select(Function(x) x.Token))
     End Sub
 

@@ -155,11 +155,11 @@ Public Class PatientStripeSettings
         Dim l As New List(Of PatientStripeSettings)
         Dim stripeBankAccounts = BankAccount.GetList("AccountType = 'stripe'", Nothing)
         For Each ba As BankAccount In stripeBankAccounts
-            ' This creates a stored setting for every stripe account that lacks one. Any setting
-            ' holding a card is kept, whatever its expiry.
+            ' This creates a stored setting for every stripe account that lacks one. Only a
+            ' setting holding an unexpired card is kept.
             Dim pps = PatientPayerSetting.GetOrCreateOne(patientId, ba.BankAccountID, PatientPayerSetting.PatientPayerTypes.stripe)
             Dim pss = New PatientStripeSettings(pps)
-            If pss.Card IsNot Nothing Then
+            If pss.Card IsNot Nothing AndAlso Not pss.Card.IsExpired() Then
                 l.Add(pss)
             End If
         Next
