@@ -19,7 +19,7 @@ Namespace Models
         ''' </summary>
         Public Function IsExpired() As Boolean
             If Me.ExpiryMonth = 0 Then Return True
-            Return Today > Me.ExpiryDate()
+            Return Today >= Me.ExpiryDate()
         End Function
 
         ''' <summary>

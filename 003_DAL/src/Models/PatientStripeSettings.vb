@@ -20,7 +20,7 @@ Public Class PatientStripeSettings
         Public Property ExpYear As Int32
 
         Public Function IsExpired() As Boolean
-            Return Today > ExpiryDate()
+            Return Today >= ExpiryDate()
         End Function
 
         Public Function ExpiryDate() As DateTime
@@ -30,7 +30,7 @@ Public Class PatientStripeSettings
                 Return DateTime.MinValue
             End If
             ' A card is valid through its whole expiry month. Month 3 gives the 1st of month 4, so
-            ' IsExpired turns true from the 2nd. A month outside 1 to 12 throws.
+            ' IsExpired turns true from the 1st of month 4. A month outside 1 to 12 throws.
             Return New DateTime(ExpYear, ExpMonth, 1).AddMonths(1)
         End Function
 
