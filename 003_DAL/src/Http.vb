@@ -82,7 +82,14 @@ Public Class Http
 
         Dim webRequest As HttpWebRequest = WebRequest.Create(url)
         webRequest.Method = "DELETE"
-        Using response As HttpWebResponse = webRequest.GetResponse()
+        Dim response As HttpWebResponse
+        Try
+            response = webRequest.GetResponse()
+        Catch ex As WebException When ex.Response IsNot Nothing
+            ' A 4xx or 5xx status comes as a WebException that carries the response.
+            response = ex.Response
+        End Try
+        Using response
             ' A returned status of 300 or more raises an exception whose message is the response
             ' body.
             If response.StatusCode >= 300 Then

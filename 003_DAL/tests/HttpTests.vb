@@ -71,8 +71,7 @@ Public Class HttpTests
     Public Sub DeleteSendsDeleteAndFailingStatusesThrow()
         DAL.Http.Delete(_url & "item")
         Assert.Equal({"DELETE /item "}, _requests)
-        Dim ex = Assert.Throws(Of WebException)(Sub() DAL.Http.Delete(_url & "gone"))
-        Assert.Equal(HttpStatusCode.NotFound, CType(ex.Response, HttpWebResponse).StatusCode)
+        Assert.Equal("missing", Assert.Throws(Of Exception)(Sub() DAL.Http.Delete(_url & "gone")).Message)
         Assert.Throws(Of WebException)(Function() DAL.Http.Get(Of Item)(_url & "gone"))
     End Sub
 
