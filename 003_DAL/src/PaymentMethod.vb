@@ -52,6 +52,8 @@ Public Class PaymentMethod : Inherits ObjectCrud(Of PaymentMethod)
                 Return Methods.PrePaidCredit
             Case "Write Off"
                 Return Methods.WriteOff
+            Case "Credit Card"
+                Return Methods.CreditCard
             Case "Other"
                 Return Methods.Other
             Case Else
