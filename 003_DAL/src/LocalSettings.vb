@@ -98,15 +98,18 @@ Public Module LocalSettings
         ' enabled.
         If Not settings.UseFingerScanners Then Return False
 
-        Dim controller = GetController("Neurotechnology")
-        Return controller IsNot Nothing AndAlso
-            controller.Status = ServiceControllerStatus.Running
+        Using controller = GetController("Neurotechnology")
+            Return controller IsNot Nothing AndAlso
+                controller.Status = ServiceControllerStatus.Running
+        End Using
     End Function
 
     Private Function GetController(serviceName As String) As ServiceController
         Dim services = ServiceController.GetServices().ToList()
         ' The name must match exactly. Nothing is returned if the service is not installed.
         Dim controller = services.FirstOrDefault(Function(s) s.ServiceName = serviceName)
+        ' Only the returned controller is kept; the caller disposes it.
+        services.Where(Function(s) s IsNot controller).ToList().ForEach(Sub(s) s.Dispose())
         Return controller
     End Function
 
