@@ -24,51 +24,54 @@ Namespace Models
 
         Public Sub ProcessRawAudits()
             GetLock()
-            Dim pcOfAles As PagedCollection(Of AuditLogEntry) = GetPagedCollectionOfAles()
-            InitProgress(pcOfAles.TotalCount)
-            While pcOfAles.Collection.Count > 0 AndAlso Not _stopProcessing
-                For Each ale As AuditLogEntry In pcOfAles.Collection
-                    ' Stopping is checked before each entry, so the current entry is always
-                    ' completed. The loop then exits and the lock is released.
-                    If _stopProcessing Then Exit For
-                    RefreshLock()
-                    UpdateProgress()
-                    If Not AuditLogEntry.AuditLogFilter.supportedTables.Any(Function(ttp) ttp = ale.TableName) Then
-                        ' Table isn't needed for processing.
-                        ale.Delete()
-                        Continue For
-                    End If
-                    Dim colAlds As List(Of AuditLogDetail) = GetAlds(ale)
-                    ' Nothing means the change type was unrecognised or the snapshot it needs was
-                    ' absent. The entry can't be processed, so it is deleted.
-                    If colAlds Is Nothing Then
-                        ale.Delete()
-                        Continue For
-                    End If
-                    With colAlds
-                        ' Housekeeping columns are dropped before the count check, so an entry
-                        ' whose only changes are in ignored fields is deleted.
-                        .RemoveAll(Function(ald) _fieldsToIgnore.Any(Function(fti) fti = ald.ColumnName))
-
-                        .ForEach(Sub(ald) ald.Save(True))
-                        If .Count = 0 Then    ' None of the ALDs had any effective changes.
+            Try
+                Dim pcOfAles As PagedCollection(Of AuditLogEntry) = GetPagedCollectionOfAles()
+                InitProgress(pcOfAles.TotalCount)
+                While pcOfAles.Collection.Count > 0 AndAlso Not _stopProcessing
+                    For Each ale As AuditLogEntry In pcOfAles.Collection
+                        ' Stopping is checked before each entry, so the current entry is always
+                        ' completed. The loop then exits and the lock is released.
+                        If _stopProcessing Then Exit For
+                        RefreshLock()
+                        UpdateProgress()
+                        If Not AuditLogEntry.AuditLogFilter.supportedTables.Any(Function(ttp) ttp = ale.TableName) Then
+                            ' Table isn't needed for processing.
                             ale.Delete()
                             Continue For
                         End If
-                        ale.Processed = True
-                        ale.Save(True)
-                        ' Runs after the entry is saved and clears its stored row snapshots. It is
-                        ' reached only for entries that produced at least one kept detail.
-                        Dim sql As String = $"Update AuditLog SET Inserted = NULL, Deleted = NULL Where AuditLogID = '{ale.AuditLogID}'"
-                        ExecuteNonQuery(sql)
-                    End With
-                Next
-                ' Every path through the loop deletes the entry or marks it Processed, so it drops
-                ' out of the filter and this offset-0 fetch returns the next unprocessed page. An
-                ' entry left untouched would be fetched again on every pass.
-                pcOfAles = GetPagedCollectionOfAles()
-            End While
-            ReleaseLock()
+                        Dim colAlds As List(Of AuditLogDetail) = GetAlds(ale)
+                        ' Nothing means the change type was unrecognised or the snapshot it needs was
+                        ' absent. The entry can't be processed, so it is deleted.
+                        If colAlds Is Nothing Then
+                            ale.Delete()
+                            Continue For
+                        End If
+                        With colAlds
+                            ' Housekeeping columns are dropped before the count check, so an entry
+                            ' whose only changes are in ignored fields is deleted.
+                            .RemoveAll(Function(ald) _fieldsToIgnore.Any(Function(fti) fti = ald.ColumnName))
+
+                            .ForEach(Sub(ald) ald.Save(True))
+                            If .Count = 0 Then    ' None of the ALDs had any effective changes.
+                                ale.Delete()
+                                Continue For
+                            End If
+                            ale.Processed = True
+                            ale.Save(True)
+                            ' Runs after the entry is saved and clears its stored row snapshots. It is
+                            ' reached only for entries that produced at least one kept detail.
+                            Dim sql As String = $"Update AuditLog SET Inserted = NULL, Deleted = NULL Where AuditLogID = '{ale.AuditLogID}'"
+                            ExecuteNonQuery(sql)
+                        End With
+                    Next
+                    ' Every path through the loop deletes the entry or marks it Processed, so it drops
+                    ' out of the filter and this offset-0 fetch returns the next unprocessed page. An
+                    ' entry left untouched would be fetched again on every pass.
+                    pcOfAles = GetPagedCollectionOfAles()
+                End While
+            Finally
+                ReleaseLock()
+            End Try
         End Sub
         Private Function GetPagedCollectionOfAles() As PagedCollection(Of AuditLogEntry)
             Return AuditLogEntry.GetPagedCollection("Processed = 0 AND Ignore = 0", 200, 0)
