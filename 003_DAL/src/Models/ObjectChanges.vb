@@ -19,7 +19,7 @@ Public Module ObjectChanges
     Public Function GetChangedFields(Of T)(ByVal orig As Object,
                                            ByVal other As T) As List(Of String)
         Dim result As New List(Of String)
-        For Each pInfo In other.GetType.GetProperties
+        For Each pInfo In If(other Is Nothing, orig, other).GetType.GetProperties
             If pInfo.CanRead Then
                 ' Reads through late binding; a missing other yields Nothing for every property.
                 Dim otherValue = If(other Is Nothing, Nothing, CallByName(other, pInfo.Name, CallType.Get))
