@@ -265,8 +265,6 @@ namespace Imaging
             m_ImageID = ImageID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is not null)
-                    ds.Tables["Images"].Clear();
                 GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
@@ -308,8 +306,6 @@ namespace Imaging
             oneImageID = ImageID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is not null)
-                    ds.Tables["Images"].Clear();
                 GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
@@ -329,8 +325,6 @@ namespace Imaging
             oneImageID = ImageID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is not null)
-                    ds.Tables["Images"].Clear();
                 GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
@@ -353,8 +347,6 @@ namespace Imaging
             m_ImageID = ImageID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is not null)
-                    ds.Tables["Images"].Clear();
                 GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
@@ -377,8 +369,6 @@ namespace Imaging
             m_ImageTypeID = ImageTypeID;
             if (Operators.CompareString(SQLConnectionString, "", false) != 0)
             {
-                if (ds.Tables["Images"] is not null)
-                    ds.Tables["Images"].Clear();
                 GetData();
                 daImages.Fill(ds, "Images");
                 SetImageName();
@@ -489,6 +479,9 @@ namespace Imaging
             try
             {
                 GetDataInitial();
+                // The images shown before go, whichever images this query picks.
+                if (ds.Tables["Images"] is not null)
+                    ds.Tables["Images"].Clear();
                 if (oneImageID.Equals(System.Guid.Empty))
                 {
                     daImages = new System.Data.SqlClient.SqlDataAdapter("SELECT ImageID, ImageTypeID, PatientID, [Date], Reviewed, Analysed, DICOMOriginal, Rotation, X0, Y0, Width, Height, Brightness, Contrast, DPI, Zoom, FlipX, FlipY, LiftUsed, LiftSide, CalibrationBar, CalibrationBarOrientation, Calibrated, Source FROM Images WHERE PatientID = @PatientID AND ImageTypeID = @ImageTypeID ORDER BY Date", conSLDB);
