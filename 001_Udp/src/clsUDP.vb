@@ -20,7 +20,7 @@ Public Class clsUDP
     Private ReadOnly _refreshIpTableInterval As New TimeSpan(0, 1, 0)
     Private WithEvents _tmrImHere As Timers.Timer
     Private _imHereInterval As New TimeSpan(4, 0, 0)
-    Private _networkErrorCodes As String() =
+    Private _networkErrorMessages As String() =
             {"SQL Server", "Timeout", "SqlException", "transport-level error"}
     Private _cachedIpAddresses As List(Of LocalIpAddress)
     Private ReadOnly _recentCommands As New ConcurrentDictionary(Of String, Date)
@@ -33,7 +33,7 @@ Public Class clsUDP
         Try
             If Not InitialiseSldb() Then Return
             CreateIpAddressesTableIfNotExist()
-            If Not InitPort = True Then Return
+            If Not InitPort() Then Return
             If enableReceive Then StartReceive()
             InitTmrImHere()
             GetMyIpAddresses()
@@ -85,7 +85,7 @@ Public Class clsUDP
             For i = 0 To _myIpAddresses.Length - 1
                 'filter out any rows which match our ip address
                 ipaddressFilter = $"IPAddress='{_myIpAddresses(i)}'"
-                dv.RowFilter = ipaddressFilter 'myIpAddresses = string[]
+                dv.RowFilter = ipaddressFilter
                 While dv.Count > 1
                     'if we have any rows for us (there should be only one) then remove all but the last one
                     System.Diagnostics.Debug.Print($"clsUdp.UpdateMyEntry - Removing surplus records (ip={_myIpAddresses(i)})")
@@ -162,7 +162,7 @@ Public Class clsUDP
     End Sub
 
     Private Function GetInstanceName() As String
-        Dim returnString As String = Process.GetCurrentProcess.ProcessName.ToString & " - " & Environment.MachineName()
+        Dim returnString As String = Process.GetCurrentProcess.ProcessName & " - " & Environment.MachineName()
         If returnString.Length > 50 Then
             returnString = returnString.Substring(0, 50)
         End If
@@ -230,7 +230,7 @@ Public Class clsUDP
     End Sub
 
     Private Function ErrorIsNetwork(ex As Exception) As Boolean
-        Return _networkErrorCodes.Any(Function(f As String) ex.Message.Contains(f))
+        Return _networkErrorMessages.Any(Function(f As String) ex.Message.Contains(f))
     End Function
 #End Region
 
@@ -263,15 +263,14 @@ Public Class clsUDP
         Try
             Dim localIpAddresses = GetIpAddresses()
             Dim sendObj As New UDPCommandObject(udpSendCommand, udpSendId, udpParameters)
-            Dim senderClient = _udpSendClient
             Dim bytSend As Byte() = System.Text.Encoding.ASCII.GetBytes(sendObj.ToString()) 'convert the message to bytes
 
             For Each localIp As LocalIpAddress In localIpAddresses
                 Dim remoteIp = System.Net.IPAddress.Parse(localIp.IpAddress)
                 Dim port = localIp.Port
                 Dim endPoint As New Net.IPEndPoint(remoteIp, port)
-                senderClient.EnableBroadcast = True
-                senderClient.BeginSend(bytSend, bytSend.Length, endPoint, New AsyncCallback(AddressOf SendCallBack), senderClient)
+                _udpSendClient.EnableBroadcast = True
+                _udpSendClient.BeginSend(bytSend, bytSend.Length, endPoint, New AsyncCallback(AddressOf SendCallBack), _udpSendClient)
             Next
         Catch ex As Exception
             If ErrorIsNetwork(ex) Then System.Data.SqlClient.SqlConnection.ClearAllPools()
@@ -283,7 +282,7 @@ Public Class clsUDP
         If Now() - _lastIpRefresh <= _refreshIpTableInterval Then Return _cachedIpAddresses
 
         Dim dbIpAddresses = DAL.Models.IpAddress.GetList(Nothing)
-        _cachedIpAddresses = dbIpAddresses.Select(Function(ripa) New LocalIpAddress(ripa)).Distinct.ToList
+        _cachedIpAddresses = dbIpAddresses.Select(Function(dbIpAddress) New LocalIpAddress(dbIpAddress)).Distinct.ToList
         _lastIpRefresh = Now()
         Return _cachedIpAddresses
     End Function
@@ -291,9 +290,9 @@ Public Class clsUDP
     Private Class LocalIpAddress
         Implements IEquatable(Of LocalIpAddress)
 
-        Public Sub New(iap As DAL.Models.IpAddress)
-            IpAddress = iap.IPAddress
-            Port = iap.Port
+        Public Sub New(dbIpAddress As DAL.Models.IpAddress)
+            IpAddress = dbIpAddress.IPAddress
+            Port = dbIpAddress.Port
         End Sub
 
         Public Property IpAddress As String
@@ -338,7 +337,7 @@ Public Class clsUDP
                 Dim sMessage As String = System.Text.Encoding.ASCII.GetString(bytReceive)
                 bwUDPReceive.ReportProgress(-1, sMessage)
             Catch ex As Net.Sockets.SocketException
-                If ex.ErrorCode = 10004 Then
+                If ex.SocketErrorCode = Net.Sockets.SocketError.Interrupted Then
                     Return
                 Else
                     LogExToFile("bwUDPReceive_DoWork", ex)

@@ -42,8 +42,8 @@ Public Class UDPCommandObject
             If Me.Parameters Is Nothing And other.Parameters Is Nothing Then Return 0
             If Me.Parameters Is Nothing Or other.Parameters Is Nothing Then Return 1
             If Me.Parameters.Count <> other.Parameters.Count Then Return 1
-            For e = 0 To Me.Parameters.Count - 1
-                If Me.Parameters(e) <> other.Parameters(e) Then Return 1
+            For i = 0 To Me.Parameters.Count - 1
+                If Me.Parameters(i) <> other.Parameters(i) Then Return 1
             Next
             Return 0
         End If
