@@ -7,8 +7,6 @@ using DAL;
 using DAL.Models;
 using EmailSms;
 using ErrorReporter;
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using WcfHarvestServiceLibrary.My;
 
 
@@ -72,7 +70,6 @@ namespace WcfHarvestServiceLibrary
                 myEhState.DestinationEmail = newEhState.DestinationEmail;
                 myEhState.Status = "State saved";
                 SaveEhState();
-                myEhState = null;
             }
             catch (Exception ex)
             {
@@ -127,12 +124,12 @@ namespace WcfHarvestServiceLibrary
                 var myEhState = modCommon.MyEhState;
                 myEhState.NumberHarvested = emails.Count;
                 myEhState.Status = "Harvest complete";
-                myEhState.LastCheckDate = DateAndTime.Today;
+                myEhState.LastCheckDate = DateTime.Today;
                 switch (myEhState.CheckInterval)
                 {
                     case "Weekly":
                         {
-                            myEhState.NextCheckDate = myEhState.LastCheckDate.AddDays(7d);
+                            myEhState.NextCheckDate = myEhState.LastCheckDate.AddDays(7);
                             break;
                         }
 
@@ -143,7 +140,6 @@ namespace WcfHarvestServiceLibrary
                         }
                 }
 
-                myEhState = null;
                 SaveEhState();
             }
             catch (Exception ex)
@@ -166,9 +162,9 @@ namespace WcfHarvestServiceLibrary
         {
             while (modCommon.Processing)
                 Thread.Sleep(100);
-            if (Information.IsNothing(modCommon.MyEhState))
+            if (modCommon.MyEhState == null)
                 LoadEhState();
-            if (DateTime.Compare(modCommon.MyEhState.NextCheckDate, DateAndTime.Now) < 0 & !modCommon.Processing)
+            if (modCommon.MyEhState.NextCheckDate < DateTime.Now && !modCommon.Processing)
                 DoHarvest();
         }
 
@@ -186,14 +182,14 @@ namespace WcfHarvestServiceLibrary
 
         private static void SaveEhState()
         {
-            var SetIt = MySettingsProperty.Settings;
-            SetIt.CheckInterval = modCommon.MyEhState.CheckInterval;
-            SetIt.LastCheckDate = modCommon.MyEhState.LastCheckDate;
-            SetIt.NumberHarvested = modCommon.MyEhState.NumberHarvested;
-            SetIt.NextCheckDate = modCommon.MyEhState.NextCheckDate;
-            SetIt.DestinationEmail = modCommon.MyEhState.DestinationEmail;
-            SetIt.LastStatus = modCommon.MyEhState.Status;
-            SetIt.Save();
+            var settings = MySettingsProperty.Settings;
+            settings.CheckInterval = modCommon.MyEhState.CheckInterval;
+            settings.LastCheckDate = modCommon.MyEhState.LastCheckDate;
+            settings.NumberHarvested = modCommon.MyEhState.NumberHarvested;
+            settings.NextCheckDate = modCommon.MyEhState.NextCheckDate;
+            settings.DestinationEmail = modCommon.MyEhState.DestinationEmail;
+            settings.LastStatus = modCommon.MyEhState.Status;
+            settings.Save();
         }
 
         private void InitConnString()
@@ -210,12 +206,12 @@ namespace WcfHarvestServiceLibrary
                 var dt = new System.Data.DataTable();
                 // Get the Schema of the table
                 da.FillSchema(dt, System.Data.SchemaType.Source);
-                System.Data.SqlClient.SqlCommand SQLCommand;
+                System.Data.SqlClient.SqlCommand command;
                 if (!dt.Columns.Contains("HarvestedEmail"))
                 {
-                    SQLCommand = new System.Data.SqlClient.SqlCommand("ALTER Table Patients Add HarvestedEmail varchar(200)", conn);
+                    command = new System.Data.SqlClient.SqlCommand("ALTER Table Patients Add HarvestedEmail varchar(200)", conn);
                     conn.Open();
-                    SQLCommand.ExecuteNonQuery();
+                    command.ExecuteNonQuery();
                     conn.Close();
                 }
 
@@ -225,9 +221,9 @@ namespace WcfHarvestServiceLibrary
                 da.FillSchema(dt, System.Data.SchemaType.Source);
                 if (!dt.Columns.Contains("HarvestedEmail"))
                 {
-                    SQLCommand = new System.Data.SqlClient.SqlCommand("ALTER Table Parents Add HarvestedEmail varchar(200)", conn);
+                    command = new System.Data.SqlClient.SqlCommand("ALTER Table Parents Add HarvestedEmail varchar(200)", conn);
                     conn.Open();
-                    SQLCommand.ExecuteNonQuery();
+                    command.ExecuteNonQuery();
                     conn.Close();
                 }
             }
@@ -248,20 +244,19 @@ namespace WcfHarvestServiceLibrary
 
         public List<HarvestedEmail> GetEmailList()
         {
-            var query = Patient.GetList("not Email is null and Email <> '' and ISNULL(Email,'') <> ISNULL(HarvestedEmail,'')").Where((p) => Clean.IsValidEmail(p.Email)).Select((p) => new HarvestedEmail(p)).ToList();
+            var patients = Patient.GetList("not Email is null and Email <> '' and ISNULL(Email,'') <> ISNULL(HarvestedEmail,'')").Where((p) => Clean.IsValidEmail(p.Email)).Select((p) => new HarvestedEmail(p)).ToList();
             var previouslyHarvested = DatabaseUtils.GetListOfString("Select HarvestedEmail from Patients where isnull(HarvestedEmail,'')<>''", "HarvestedEmail");
-            var harvestedemails = query.Select((he) => he.Email).Concat(previouslyHarvested);
-            var parentsResult = Parent.GetList("not HomeEmail is null and HomeEmail <> '' and ISNULL(HomeEmail,'') <> ISNULL(HarvestedEmail,'')").Where((parent) => Clean.IsValidEmail(parent.HomeEmail) && !harvestedemails.Any((email) => Operators.CompareString(email, parent.HomeEmail, false) == 0)).Select((parent) => new HarvestedEmail(parent)).ToList();
-            var patientsFinalResult = query.Concat(parentsResult).ToList();
-            return patientsFinalResult;
+            var harvestedEmails = patients.Select((he) => he.Email).Concat(previouslyHarvested);
+            var parentsResult = Parent.GetList("not HomeEmail is null and HomeEmail <> '' and ISNULL(HomeEmail,'') <> ISNULL(HarvestedEmail,'')").Where((parent) => Clean.IsValidEmail(parent.HomeEmail) && !harvestedEmails.Any((email) => email == parent.HomeEmail)).Select((parent) => new HarvestedEmail(parent)).ToList();
+            return patients.Concat(parentsResult).ToList();
         }
 
         public string CreateCsv(List<HarvestedEmail> harvestedEmails)
         {
-            var SB = new System.Text.StringBuilder();
-            SB.AppendLine("\"FirstName\",\"LastName\",\"Email\",\"DOB\",\"MobilePhone\",\"PracticeName\"");
-            harvestedEmails.ForEach((he) => SB.AppendLine($"\"{Csv(he.FirstName)}\",\"{Csv(he.LastName)}\",\"{Csv(he.Email)}\",\"{he.Dob}\",\"{Csv(he.MobilePhone)}\",\"{Csv(he.PracticeName)}\""));
-            return SB.ToString();
+            var sb = new System.Text.StringBuilder();
+            sb.AppendLine("\"FirstName\",\"LastName\",\"Email\",\"DOB\",\"MobilePhone\",\"PracticeName\"");
+            harvestedEmails.ForEach((he) => sb.AppendLine($"\"{Csv(he.FirstName)}\",\"{Csv(he.LastName)}\",\"{Csv(he.Email)}\",\"{he.Dob}\",\"{Csv(he.MobilePhone)}\",\"{Csv(he.PracticeName)}\""));
+            return sb.ToString();
         }
 
         private static string Csv(string field) => field?.Replace("\"", "\"\"");
@@ -283,17 +278,17 @@ namespace WcfHarvestServiceLibrary
             {
                 switch (he.Source)
                 {
-                    case var @case when @case == HarvestedEmail.Sources.Patient:
+                    case HarvestedEmail.Sources.Patient:
                         {
                             string cmdTxt = "UPDATE Patients SET HarvestedEmail = @Email WHERE PatientID = @SourceId";
-                            ExecuteHarvestUpdate(cmdTxt, he.Email, Convert.ToString(he.SourceId));
+                            ExecuteHarvestUpdate(cmdTxt, he.Email, he.SourceId.ToString());
                             break;
                         }
 
-                    case var case1 when case1 == HarvestedEmail.Sources.Parent:
+                    case HarvestedEmail.Sources.Parent:
                         {
                             string cmdTxt = "UPDATE Parents SET HarvestedEmail = @Email WHERE ParentID = @SourceId";
-                            ExecuteHarvestUpdate(cmdTxt, he.Email, Convert.ToString(he.SourceId));
+                            ExecuteHarvestUpdate(cmdTxt, he.Email, he.SourceId.ToString());
                             break;
                         }
                 }
