@@ -72,14 +72,12 @@ namespace Rendavio
                     }
                 }
             };
-            var json = JsonConvert.SerializeObject(obj, settings);
-            return json;
+            return JsonConvert.SerializeObject(obj, settings);
         }
 
         private string FormatTo(string knownAs, string lastName, string number)
         {
-            var output = $"{knownAs} {lastName} <{number}>";
-            return output;
+            return $"{knownAs} {lastName} <{number}>";
         }
 
         private static string Truncate(string value, int maxLength)

@@ -56,8 +56,7 @@ namespace Rendavio
             var serverTimeText = parts[3];
             var serverTimeUtc = DateTime.Parse(serverTimeText).ToUniversalTime();
             var nowUtc = DateTime.UtcNow;
-            var ok = (serverTimeUtc - nowUtc).Duration() < new TimeSpan(0, 15, 0);
-            return ok;
+            return (serverTimeUtc - nowUtc).Duration() < new TimeSpan(0, 15, 0);
         }
 
         private DateTime LocalToUtc(DateTime input)
@@ -130,8 +129,7 @@ namespace Rendavio
                 {
                     using (var reader = new StreamReader(response.GetResponseStream()))
                     {
-                        var result = reader.ReadToEnd().Trim();
-                        return result;
+                        return reader.ReadToEnd().Trim();
                     }
                 }
             }
@@ -174,8 +172,7 @@ namespace Rendavio
                         request.Headers.Add("authorization", "Bearer " + GetJwt());
 
                         request.Content = form;
-                        var response1 = client.SendAsync(request);
-                        var response = response1.Result;
+                        var response = client.SendAsync(request).Result;
                         if (!response.IsSuccessStatusCode)
                         {
                             throw new Exception($"Unable to send image: {response.StatusCode}");
@@ -183,8 +180,7 @@ namespace Rendavio
                         var stream = response.Content.ReadAsStreamAsync().Result;
                         using (var reader = new StreamReader(stream))
                         {
-                            var result = reader.ReadToEnd().Trim();
-                            return result;
+                            return reader.ReadToEnd().Trim();
                         }
                     }
                 }
@@ -193,7 +189,7 @@ namespace Rendavio
 
         private string Quotify(string s)
         {
-            return $"{'"'}{s}{'"'}";
+            return $"\"{s}\"";
         }
 
         public void HttpDelete(string uriWithoutRoot)
