@@ -1,5 +1,4 @@
 Imports System.Linq
-Imports Helper
 
 Namespace Models
 

@@ -1,5 +1,3 @@
-Imports DAL.ObjectCrud
-
 Namespace Models
 Public Class PatientsAdjustment
     Inherits ObjectCrud(Of PatientsAdjustment)

@@ -1,5 +1,3 @@
-Imports DAL.ObjectCrud
-
 Namespace Models
 ''' <summary>
 ''' Staff user record stored in the Users table. The parameterless constructor creates a new unsaved
