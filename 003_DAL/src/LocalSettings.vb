@@ -78,7 +78,7 @@ Public Module LocalSettings
             Dim json = My.Computer.FileSystem.ReadAllText(filename)
             result = CType(JsonConvert.DeserializeObject(Of T)(json), ISettings)
         Else
-            result = CType(CType(Activator.CreateInstance(GetType(T)), T), ISettings)
+            result = CType(Activator.CreateInstance(GetType(T)), ISettings)
         End If
         result.CheckSettings()
         Return CType(result, T)

@@ -193,7 +193,7 @@ Namespace Models
         Private Function GenerateAlds(Of T As {ObjectCrud(Of T), New})(ByVal auditEntry As AuditLogEntry, ByVal deleted As T, ByVal inserted As T) As List(Of AuditLogDetail)
             ' Matched exactly, so only upper-case change types are recognised. Any other value
             ' returns Nothing.
-            Select Case CStr(auditEntry.ChangeType)
+            Select Case auditEntry.ChangeType
                 Case "UPDATE"
                     ' An UPDATE needs both the old and new rows to compare. If either is missing,
                     ' it falls through to Nothing.
