@@ -366,8 +366,7 @@ Public Module DatabaseUtils
     ''' T needs a public constructor taking one argument that accepts drIdXml, or Activator throws.
     ''' </summary>
     Public Function NewOfType(Of T)(drIdXml As Object) As T
-        Dim instance = Activator.CreateInstance(GetType(T), drIdXml)
-        Return instance
+        Return Activator.CreateInstance(GetType(T), drIdXml)
     End Function
 
     Public Function ToSqlQueryDate(d As Date) As String

@@ -12,15 +12,13 @@ Public Class Http
     Public Shared Function [Get](Of T)(url As String) As T
         Dim json As String = GetJson(url)
 
-        Dim thing As T = JsonConvert.DeserializeObject(Of T)(json)
-        Return thing
+        Return JsonConvert.DeserializeObject(Of T)(json)
     End Function
 
     Public Shared Function GetList(Of T)(url As String) As List(Of T)
         Dim json As String = GetJson(url)
 
-        Dim thing As List(Of T) = JsonConvert.DeserializeObject(Of List(Of T))(json)
-        Return thing
+        Return JsonConvert.DeserializeObject(Of List(Of T))(json)
     End Function
 
     Public Shared Function GetJson(url As String) As String
@@ -96,8 +94,7 @@ Public Class Http
                 Using stream As Stream = response.GetResponseStream()
                     Using reader As StreamReader = New StreamReader(stream)
                         Dim bodyOfResponse As String = reader.ReadToEnd()
-                        Dim exception As New Exception(bodyOfResponse)
-                        Throw exception
+                        Throw New Exception(bodyOfResponse)
                     End Using
                 End Using
             End If

@@ -5,8 +5,7 @@ Public Module Retries
   Private variability As Double = 0.1
 
   Public Sub DeadlockRetry(a As Action)
-    Dim dyingMessage = "deadlocked"
-    Retry(a, dyingMessage)
+    Retry(a, "deadlocked")
   End Sub
 
   Public Sub Retry(a As Action,

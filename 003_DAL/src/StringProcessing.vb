@@ -107,8 +107,7 @@ Public Module StringProcessing
 
   Public Function ToDigitsOnly(s As Object) As String
     Dim s1 = Clean.CleanString(s, "")
-    Dim result = rxDigits.Replace(s1, "")
-    Return result
+    Return rxDigits.Replace(s1, "")
   End Function
 
   Public Function TextToRtf(s As String) As String

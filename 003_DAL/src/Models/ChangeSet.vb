@@ -61,8 +61,7 @@ Namespace Models
         Private Shared Function GetSubRows(dt As DataTable, rowState As DataViewRowState) As Object
             Dim dv = New DataView(dt)
             dv.RowStateFilter = rowState
-            Dim result = dv.ToTable
-            Return result
+            Return dv.ToTable
         End Function
 
         ''' <summary>

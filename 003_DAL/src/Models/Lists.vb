@@ -28,8 +28,7 @@ Public Class Lists(Of T As New)
         If dr Is Nothing Then Return Nothing
         ' T needs a public constructor that takes one DataRow. The New constraint does not
         ' guarantee this, so a missing constructor fails at run time.
-        Dim retT As T = CType(Activator.CreateInstance(GetType(T), New Object() {dr}), T)
-        Return retT
+        Return CType(Activator.CreateInstance(GetType(T), New Object() {dr}), T)
     End Function
 
     Public Shared Function GetOne(ByVal tableName As String, Optional ByVal where As String = Nothing,

@@ -59,8 +59,7 @@ Public Class ObjectCrud(Of T As New)
 
     Private Function GetDrFromId(id As Guid) As DataRow
         Dim idFieldName = DatabaseUtils.GetIdFieldName(_tableName)
-        Dim selfDr As DataRow = DatabaseUtils.GetDataRow(String.Format("Select * FROM {1} WHERE {2} = '{0}'", id, _tableName, idFieldName))
-        Return selfDr
+        Return DatabaseUtils.GetDataRow(String.Format("Select * FROM {1} WHERE {2} = '{0}'", id, _tableName, idFieldName))
     End Function
 
     ''' <summary>
@@ -203,7 +202,7 @@ Public Class ObjectCrud(Of T As New)
             query.Append($"[{fieldName}]={paramName}, ")
             Dim prop = Me.GetType().GetProperty(fieldName)
             Dim value = prop.GetValue(Me)
-            value = ObjectCrud(Of T).CleanObj(value)
+            value = CleanObj(value)
             If prop.PropertyType.Name = "Byte[]" Then
                 Dim param As New SqlClient.SqlParameter(paramName, SqlDbType.VarBinary)
                 param.Value = value

@@ -31,8 +31,7 @@ Namespace Models
             If (year < 2000) Then
                 year += 2000
             End If
-            Dim dt = New DateTime(year, Me.ExpiryMonth, 1).AddMonths(1)
-            Return dt
+            Return New DateTime(year, Me.ExpiryMonth, 1).AddMonths(1)
         End Function
 
         ''' <summary>
