@@ -245,7 +245,6 @@ Public Module DatabaseUtils
                     retVal = True
                     Exit For
                 End If
-                If retVal Then Exit For
             Next i
         Catch ex As Exception
             Return True

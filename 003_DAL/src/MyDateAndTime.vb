@@ -232,7 +232,7 @@ Public Module MyDateAndTime
         ' Adding 7 before Mod keeps diff in the range 0 to 6 when dt's day comes before start. For
         ' example, Sunday(0) with a Monday(1) start gives 6, stepping back to the previous Monday.
         Dim diff As Integer = (7 + (dt.DayOfWeek - start)) Mod 7
-        Return dt.AddDays(-1 * diff + 0).Date()
+        Return dt.AddDays(-1 * diff).Date()
     End Function
 
 

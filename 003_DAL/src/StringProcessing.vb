@@ -115,7 +115,7 @@ Public Module StringProcessing
     Dim nl = $"\par{vbCrLf}"
     ' Only CRLF pairs become paragraph breaks; a lone LF stays as is. Backslashes and braces are
     ' RTF's own, so they are escaped first.
-    Dim s2 = s1.Trim?.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}").Replace(vbCrLf, nl)
+    Dim s2 = s1.Trim.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}").Replace(vbCrLf, nl)
     Return "{\rtf1\ansi\deff0{\fonttbl{\f0\fnil\fcharset0 Microsoft Sans Serif;}}" _
     & "\n\viewkind4\uc1\pard\lang1033\f0\fs16 " _
     & s2 _
