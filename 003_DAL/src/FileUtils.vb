@@ -354,7 +354,7 @@ Public Module FileUtils
         Dim subDirs As List(Of String) = Directory.GetDirectories(directoryPath).ToList()
         ' Children are removed first, each with its own attribute pass, before the root is
         ' deleted.
-        subDirs.ForEach(Sub(subDi) FileUtils.DeleteDirDeep(subDi))
+        subDirs.ForEach(Sub(subDir) FileUtils.DeleteDirDeep(subDir))
 
         ' ... And then delete the root directory
         Directory.Delete(directoryPath, True)
@@ -367,7 +367,7 @@ Public Module FileUtils
         ' Recurse into subdirectories first
         Dim subDirs As List(Of String) = Directory.GetDirectories(directoryPath).ToList()
         ' Only file attributes are reset. Folder attributes are left as they are.
-        subDirs.ForEach(Sub(subDi) FileUtils.FixAttributesDeep(subDi))
+        subDirs.ForEach(Sub(subDir) FileUtils.FixAttributesDeep(subDir))
 
         ' ... and files from root dir
         Dim files As List(Of String) = Directory.GetFiles(directoryPath).ToList()
@@ -456,8 +456,8 @@ Public Module FileUtils
 	End Sub
 
     Public Sub KillProcessesByName(name As String)
-        Dim subDirs As List(Of Process) = Process.GetProcessesByName(name).ToList()
-        subDirs.ForEach(Sub(p) p.Kill())
+        Dim processes As List(Of Process) = Process.GetProcessesByName(name).ToList()
+        processes.ForEach(Sub(p) p.Kill())
     End Sub
 
     ''' <summary>

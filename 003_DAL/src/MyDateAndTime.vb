@@ -16,7 +16,7 @@ Public Module MyDateAndTime
     ''' <param name="babyDueDate">Due Date</param>
     Public Function BabyDueIn(babyDueDate As Date) As String
 
-        Dim this As StringBuilder = New StringBuilder
+        Dim sb As StringBuilder = New StringBuilder
         Dim days, weeks, remainderDays As Integer
 
         ' Find our DD difference from today in days and weeks
@@ -32,23 +32,23 @@ Public Module MyDateAndTime
         remainderDays = Math.Abs(remainderDays)
 
         ' If in past, show weeks first
-        If weeks <> 0 Then this.Append(weeks.ToString)
-        If weeks = 1 Then this.Append(" week ")
-        If weeks > 1 Then this.Append(" weeks ")
+        If weeks <> 0 Then sb.Append(weeks.ToString)
+        If weeks = 1 Then sb.Append(" week ")
+        If weeks > 1 Then sb.Append(" weeks ")
 
-        If remainderDays <> 0 Then this.Append(remainderDays.ToString)
-        If remainderDays = 1 Then this.Append(" day ")
-        If remainderDays > 1 Then this.Append(" days ")
+        If remainderDays <> 0 Then sb.Append(remainderDays.ToString)
+        If remainderDays = 1 Then sb.Append(" day ")
+        If remainderDays > 1 Then sb.Append(" days ")
 
 
         ' Make sure we say something about today
-        If days = 0 Then this.Append("TODAY!")
+        If days = 0 Then sb.Append("TODAY!")
         ' Past dates keep the week and day text before this, e.g. "1 week 3 days Post Term". At
         ' exactly 0 days only "TODAY!" is written.
-        If days < 0 Then this.Append("Post Term")
+        If days < 0 Then sb.Append("Post Term")
 
         ' Let's go!
-        Return this.ToString
+        Return sb.ToString
 
     End Function
 

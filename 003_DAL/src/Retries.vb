@@ -14,7 +14,7 @@ Public Module Retries
                      Optional maxTries As Integer = 5,
                      Optional decay As Double = 1.5)
 
-    Dim errormsg As New Exception("Never Executed")
+    Dim lastError As New Exception("Never Executed")
     Dim tries = 0
     Dim success As Boolean = False
 
@@ -26,15 +26,15 @@ Public Module Retries
         success = True
 
       Catch ex As Exception
-        errormsg = ex
+        lastError = ex
         ' With no phrase every exception is retried; otherwise one whose message lacks the phrase
         ' is rethrown at once.
         If ignorePhrase Is Nothing OrElse ex.Message.Contains(ignorePhrase) Then
           ' f lies between 0.7 and 0.9, so concurrent retries spread out. Example: third failure
           ' gives 1000 × 0.8 × 1.5² = 1800 ms.
           Dim f As Double = 1 - variability * (1 + Rnd.NextDouble * 2)
-          Dim seed As Double = decay ^ (tries - 1)
-          Dim sleepTime As Integer = CInt(retryInterval * f * seed)
+          Dim backoff As Double = decay ^ (tries - 1)
+          Dim sleepTime As Integer = CInt(retryInterval * f * backoff)
           Threading.Thread.Sleep(sleepTime)
         Else
           Throw
@@ -42,7 +42,7 @@ Public Module Retries
       End Try
     End While
     ' Rethrows the last exception once maxTries attempts have all failed.
-    If Not success Then Throw errormsg
+    If Not success Then Throw lastError
   End Sub
 
 
@@ -73,7 +73,7 @@ Public Module Retries
              ' Each call takes a new number, and after the delay only the task holding the latest
              ' number runs func. A burst of calls therefore runs it once, milliseconds after the
              ' last call.
-             Dim current1 = Interlocked.Increment(last)
+             Dim callNumber = Interlocked.Increment(last)
              Tasks.Task.Factory.StartNew(Sub(current)
                                            Dim endfunc = Sub(task As Tasks.Task)
                                                            If current = last Then
@@ -83,7 +83,7 @@ Public Module Retries
                                                            task.Dispose()
                                                          End Sub
                                            Tasks.Task.Delay(milliseconds).ContinueWith(endfunc)
-                                         End Sub, current1)
+                                         End Sub, callNumber)
            End Sub
   End Function
 

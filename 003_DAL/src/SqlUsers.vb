@@ -61,8 +61,8 @@ Public Module SqlUsers
     ' Only 34-character names (two-letter prefix plus 32 hex digits) are decoded; anything else,
     ' such as a login name, is returned unchanged.
     If sqlUserId.Length <> 34 Then Return sqlUserId
-    Dim hyphenatedId = sqlUserId.Substring(2, sqlUserId.Length - 2)
-    Dim parsedId As New Guid(hyphenatedId)
+    Dim hexId = sqlUserId.Substring(2, sqlUserId.Length - 2)
+    Dim parsedId As New Guid(hexId)
     If IsAppId(sqlUserId) Then
       ' An app GUID not found in AppIds yields the default pair, so the result is "NotSet".
       Dim app = AppIds.FirstOrDefault(Function(item) item.Value = parsedId).Key

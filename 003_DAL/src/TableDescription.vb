@@ -104,7 +104,7 @@ Public Class TableDescription
     InitTableDescriptions()
     ' Matched by table name when one is given (HicapsFunds and HicapsProvider share the key ID),
     ' otherwise by column names only.
-    Dim row = _tableDescriptions.FirstOrDefault(Function(td1) If(tableName Is Nothing, td1.FieldName1 = columnName And td1.FieldName2 = columnName2, td1._tableName = tableName))
+    Dim row = _tableDescriptions.FirstOrDefault(Function(td) If(tableName Is Nothing, td.FieldName1 = columnName And td.FieldName2 = columnName2, td._tableName = tableName))
     If row Is Nothing Then Return Nothing
     ' Ids are written as quoted SQL literals, with embedded quotes doubled, e.g. O'Brien becomes
     ' 'O''Brien'.

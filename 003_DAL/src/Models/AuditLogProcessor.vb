@@ -20,7 +20,7 @@ Namespace Models
         Private _countRawAudits As Integer
         Private _iRawAudits As Integer
         Private Const LockRefreshIntervalMin As Integer = 5
-        Private _lastLockRefesh As DateTime
+        Private _lastLockRefresh As DateTime
 
         Public Sub ProcessRawAudits()
             GetLock()
@@ -101,12 +101,12 @@ Namespace Models
             ' thrown only if both calls fail.
             If Not gotLock Then gotLock = Lock.RefreshLock(Lock.LockTypes.AuditLogProcessing, New TimeSpan(0, LockRefreshIntervalMin, 0))
             If Not gotLock Then Throw New Exception("Unable to secure AuditLogProcessing lock")
-            _lastLockRefesh = DateTime.Now
+            _lastLockRefresh = DateTime.Now
         End Sub
         Private Sub RefreshLock()
             ' Refreshes one minute before the lock would lapse. With a 5-minute interval, the lock
             ' is renewed on the first entry after 4 minutes have passed since it was last secured.
-            If _lastLockRefesh + New TimeSpan(0, LockRefreshIntervalMin - 1, 0) < DateTime.Now Then
+            If _lastLockRefresh + New TimeSpan(0, LockRefreshIntervalMin - 1, 0) < DateTime.Now Then
                 GetLock()
             End If
         End Sub

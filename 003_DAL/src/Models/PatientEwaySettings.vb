@@ -138,8 +138,8 @@ Namespace Models
         Public Shared Function GetUnexpiredListByPatientId(patientId As Guid) As List(Of PatientEwaySettings)
             Dim result As New List(Of PatientEwaySettings)()
             Dim eways As List(Of BankAccount) = BankAccount.GetList("AccountType = 'eWay'", Nothing)
-            For Each [eWay] As BankAccount In eways
-                Dim pps = PatientPayerSetting.GetOrCreateOne(patientId, [eWay].BankAccountID, PatientPayerSetting.PatientPayerTypes.eWay)
+            For Each eWay As BankAccount In eways
+                Dim pps = PatientPayerSetting.GetOrCreateOne(patientId, eWay.BankAccountID, PatientPayerSetting.PatientPayerTypes.eWay)
                 Dim setting = New PatientEwaySettings(pps)
                 ' Accounts with no stored card have ExpiryMonth 0 and are left out.
                 If Not setting.IsExpired() Then

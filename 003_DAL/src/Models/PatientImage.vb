@@ -73,9 +73,9 @@ Public Class PatientImage
 
         ' Extensions are tried in this order, and the first file that exists wins. Returns Nothing
         ' when none exists.
-        Dim xx = (From ext In exts
+        Dim fileNames = (From ext In exts
                   Select FileUtils.GetSpecialDir(FileUtils.SpecialDir.Images, $"{Me.ImageID}{ext}")).ToList
-        Return xx.FirstOrDefault(Function(fn) File.Exists(fn))
+        Return fileNames.FirstOrDefault(Function(fn) File.Exists(fn))
     End Function
 
     Public Sub MoveFileIn(filename As String, Optional ByVal deleteOriginal As Boolean = True)

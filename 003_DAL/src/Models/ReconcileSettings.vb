@@ -19,15 +19,15 @@ Public Class ReconcileSettings
         End Try
     End Function
 
-    Public Sub SetInterval(int As Intervals)
-        Me.Interval = [int].ToString
+    Public Sub SetInterval(newInterval As Intervals)
+        Me.Interval = newInterval.ToString
     End Sub
 
     Public Function GetInterval() As Intervals
         If (String.IsNullOrEmpty(Me.Interval)) Then Return Intervals.None
-        Dim factor As Intervals
-        [Enum].TryParse(Of Intervals)(Interval, factor)
-        Return factor
+        Dim result As Intervals
+        [Enum].TryParse(Of Intervals)(Interval, result)
+        Return result
     End Function
 
     Public Enum Intervals
@@ -56,7 +56,7 @@ Public Class ReconcileSettings
     Public Function NextDate(lastDate As Date) As Date
         'compare weekly
         For i = 0 To 6
-            Dim day = Me.Schedule.First(Function(si1) si1.DayNumber = i)
+            Dim day = Me.Schedule.First(Function(si) si.DayNumber = i)
             If Not day.Include Then Continue For
             NextDate = day.Date(lastDate, TimeZone)
             If NextDate > lastDate Then Return NextDate
@@ -64,7 +64,7 @@ Public Class ReconcileSettings
 
         Dim nextWeek = NextDate.AddDays(7)
         For i = 0 To 6
-            Dim day = Me.Schedule.First(Function(si1) si1.DayNumber = i)
+            Dim day = Me.Schedule.First(Function(si) si.DayNumber = i)
             If Not day.Include Then Continue For
             NextDate = day.Date(nextWeek, TimeZone)
             If NextDate > lastDate Then Return NextDate
@@ -86,9 +86,9 @@ Public Class ReconcileSettings
         End Function
 
         Public Sub SetDayName(dayName As String)
-            Dim factor As DayOfWeek
-            [Enum].TryParse(Of DayOfWeek)(dayName, factor)
-            DayNumber = factor
+            Dim day As DayOfWeek
+            [Enum].TryParse(Of DayOfWeek)(dayName, day)
+            DayNumber = day
         End Sub
 
         Public Sub New(dayNumber)
