@@ -298,15 +298,13 @@ Public Module DatabaseUtils
     Public Function GetListOfString(sql As String, fieldName As String) As List(Of String)
         Dim dt = GetDataTable(sql)
         If dt.Rows.Count = 0 Then Return New List(Of String)
-        Dim l = dt.Rows.Cast(Of DataRow).Select(Function(dr) Clean.CleanString(dr(fieldName))).ToList()
-        Return l
+        Return dt.Rows.Cast(Of DataRow).Select(Function(dr) Clean.CleanString(dr(fieldName))).ToList()
     End Function
 
     Public Function GetListOfGuid(sql As String, fieldName As String) As List(Of Guid)
         Dim dt = GetDataTable(sql)
         If dt.Rows.Count = 0 Then Return New List(Of Guid)
-        Dim l = dt.Rows.Cast(Of DataRow).Select(Function(dr) Clean.CleanGuid(dr(fieldName))).ToList()
-        Return l
+        Return dt.Rows.Cast(Of DataRow).Select(Function(dr) Clean.CleanGuid(dr(fieldName))).ToList()
     End Function
 
 #End Region
@@ -405,12 +403,10 @@ Public Module DatabaseUtils
     ''' Skips missing, deleted and detached rows, and builds each item from its DataRow.
     ''' </summary>
     Public Function DataTableToList(Of T)(dt As DataTable) As List(Of T)
-        Dim l = dt.Rows.Cast(Of DataRow).
+        Return dt.Rows.Cast(Of DataRow).
             Where(Function(dr) RowIsValid(dr)).
             Select(Function(dr) NewOfType(Of T)(dr)).
             ToList()
-
-        Return l
     End Function
 
     Public Function TableExists(tableName As String) As Boolean

@@ -46,8 +46,7 @@ Public Class DocumentTemplate
         ' where is placed verbatim after WHERE, so an empty or Nothing value leaves an incomplete
         ' query.
         Dim dt = GetDataTable($"Select * FROM {TableName} WHERE {where}", False)
-        Dim l = (From dr As DataRow In dt.Rows Select New DocumentTemplate(dr)).ToList
-        Return l
+        Return (From dr As DataRow In dt.Rows Select New DocumentTemplate(dr)).ToList
     End Function
 
     'This cache is necessary for the schedule report that loops through every service part of every appointment and does database calls for each

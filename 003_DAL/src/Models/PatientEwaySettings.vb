@@ -110,8 +110,7 @@ Namespace Models
             ' card comes from the patient record.
             If IsMigrated() Then
                 Dim pps = PatientPayerSetting.GetOrCreateOne(patientId, bankAccountId, PatientPayerSetting.PatientPayerTypes.eWay)
-                Dim result = New PatientEwaySettings(pps)
-                Return result
+                Return New PatientEwaySettings(pps)
             Else
                 Dim patient = Models.Patient.GetOneById(patientId)
                 Dim result = New PatientEwaySettings With {._patient = patient}

@@ -137,8 +137,7 @@ Public Class PatientStripeSettings
         ' Settings count as migrated once the PatientPayerSettings table exists.
         If IsMigrated() Then
             Dim pps = PatientPayerSetting.GetOrCreateOne(patientId, bankAccountId, PatientPayerSetting.PatientPayerTypes.stripe)
-            Dim pss = New PatientStripeSettings(pps)
-            Return pss
+            Return New PatientStripeSettings(pps)
         Else
             Dim pat = Patient.GetOneById(patientId)
             Dim pss = New PatientStripeSettings With {._patient = pat}

@@ -109,8 +109,7 @@ Public Class Table
                 where UnloadedTime is not null and PatientID = (select LastPatientID from tables where TableID = '{0}')
                 order by UnloadedTime desc"
         sql = String.Format(sql, TableID)
-        Dim ut = DatabaseUtils.ExecuteScalarAsDate(sql)
-        Return ut
+        Return DatabaseUtils.ExecuteScalarAsDate(sql)
     End Function
 
     Public Sub SetAndSavePid()

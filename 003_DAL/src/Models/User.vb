@@ -84,8 +84,7 @@ Public Class User
         ' Unlike GetName, blank parts are kept here, so a null Title gives a leading space, as in
         ' " A".
         Dim uncleaned = New List(Of String) From {Title, GivenName}
-        Dim cleaned = String.Join(" ", uncleaned)
-        Return cleaned
+        Return String.Join(" ", uncleaned)
     End Function
 
     Public Shared Function GetUsers(Optional whereClause As String = Nothing) As List(Of User)
