@@ -69,7 +69,7 @@ Public Class ObjectCrud(Of T As New)
     Public Sub ParseDr(dr As DataRow, self As Object)
         If dr Is Nothing Then Throw New Exception($"Item not found in {_tableName}")
         Dim dataColumns As DataColumnCollection = dr.Table.Columns
-        Dim selfType As Type = [self].GetType()
+        Dim selfType As Type = self.GetType()
         For Each column As DataColumn In dataColumns
             If dr(column.ColumnName).GetType().Name = "DBNull" Then Continue For
             Dim prop As PropertyInfo = selfType.GetProperty(column.ColumnName)
@@ -85,9 +85,9 @@ Public Class ObjectCrud(Of T As New)
             Else
                 value = CTypeDynamic(dr(column.ColumnName), prop.PropertyType)
             End If
-            prop.SetValue([self], value)
+            prop.SetValue(self, value)
         Next
-        _origObject = [self].Clone
+        _origObject = self.Clone
     End Sub
 
     Private Function ParseGuid(o As Object) As Guid
