@@ -13,10 +13,10 @@ Public Class EmailSmsTemplate
     Public Property DisableAutoSignature As Boolean
 
     Public Sub New(drOrId As Object)
-        MyBase.New(drOrId, "EmailSMSTemplates") 'Passing in a DataRow of values or a database ID of a record to load
+        MyBase.New(drOrId, TableName) 'Passing in a DataRow of values or a database ID of a record to load
     End Sub
     Public Sub New()
-        MyBase.New("EmailSMSTemplates") 'we handle the New EmailSMSTemplateID below
+        MyBase.New(TableName) 'we handle the New EmailSMSTemplateID below
         ' The ID is assigned here, so a new template has its key before its first Save.
         EmailSMSTemplateID = Guid.NewGuid()
         DisableAutoSignature = False

@@ -15,8 +15,7 @@ Public Class Microtic
     End Sub
 
     Public Sub New()
-        ' Same value as TableName.
-        MyBase.New("Microtics")
+        MyBase.New(TableName)
         MicroTicID = Guid.NewGuid
     End Sub
 

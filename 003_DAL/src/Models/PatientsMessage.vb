@@ -17,10 +17,10 @@ Public Class PatientsMessage
 
 #Region "Constructors"
     Public Sub New(idDrXml As Object)
-        MyBase.New(idDrXml, "PatientsMessages") 'Passing in a DataRow of values or a database ID of a record to load
+        MyBase.New(idDrXml, TableName) 'Passing in a DataRow of values or a database ID of a record to load
     End Sub
     Public Sub New()
-        MyBase.New("PatientsMessages") 'we handle the New PatientMessageID in sub New below
+        MyBase.New(TableName) 'we handle the New PatientMessageID in sub New below
         PatientsMessageID = Guid.NewGuid()
         ' New messages default to today, to delivery at arrival, and to the Admin special user as
         ' author.

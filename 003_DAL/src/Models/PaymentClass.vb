@@ -10,10 +10,10 @@ Public Class PaymentClass
 #Region "Constructors"
     Public Sub New(drOrId As Object)
         ' The table name is singular, unlike the other models.
-        MyBase.New(drOrId, "PaymentClass") 'Passing in a DataRow of values or a database ID of a record to load
+        MyBase.New(drOrId, TableName) 'Passing in a DataRow of values or a database ID of a record to load
     End Sub
     Public Sub New()
-        MyBase.New("PaymentClass") 'we handle the New PaymentClassID below
+        MyBase.New(TableName) 'we handle the New PaymentClassID below
         ' The ID is assigned here, so a new payment class has its key before its first Save.
         PaymentClassID = Guid.NewGuid()
     End Sub
