@@ -100,7 +100,7 @@ Partial Public Class WordInterop
             End With
             ' The template is closed unsaved so the file keeps no data source and no merged
             ' content.
-            With DirectCast(standardTemplate, Microsoft.Office.Interop.Word._Document)
+            With standardTemplate
                 .Saved = True
                 .Close(False)
             End With
@@ -176,7 +176,7 @@ Partial Public Class WordInterop
             For Each aShape In wrdDoc.Shapes.Cast(Of Microsoft.Office.Interop.Word.Shape).ToList()
                 ' Pictures that are not linked have no LinkFormat and are left alone; http
                 ' links also stay linked.
-                If Not IsNothing(aShape.LinkFormat) Then
+                If aShape.LinkFormat IsNot Nothing Then
                     If Not aShape.LinkFormat.SourcePath.StartsWith("http:") Then
                         aShape.Select()
                         sfn = aShape.LinkFormat.SourceFullName()
@@ -207,7 +207,7 @@ Partial Public Class WordInterop
         Try
             'Then inline pics
             For Each aInlineShape In wrdDoc.InlineShapes
-                If Not IsNothing(aInlineShape.LinkFormat) Then
+                If aInlineShape.LinkFormat IsNot Nothing Then
                     aInlineShape.Select()
                     sfn = aInlineShape.LinkFormat.SourceFullName()
                     newSfn = sfn.Replace("%20", " ")
