@@ -203,10 +203,10 @@ Public Class Sms
     Public Shared Function GetSmsDescription(message As String) As String
         Dim smsDescription As New StringBuilder
         smsDescription.AppendFormat("{0}", StringProcessing.PluralizeAsRequired(message.Length, "character"))
-        Dim messageLengthStr As String = CStr(GetNumberOfSmsS(message))
+        Dim numberOfSms As Integer = GetNumberOfSmsS(message)
 
         smsDescription.AppendFormat(
-          " ({0})", StringProcessing.PluralizeAsRequired(CInt(messageLengthStr), "SMS"))
+          " ({0})", StringProcessing.PluralizeAsRequired(numberOfSms, "SMS"))
         Return smsDescription.ToString()
     End Function
 
