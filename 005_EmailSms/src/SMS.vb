@@ -106,8 +106,7 @@ Public Class Sms
                     ' A blank provider, or one equal to "@sms.example", is only logged. Sending
                     ' still goes ahead.
                     If String.IsNullOrWhiteSpace(settings.SMSProvider) OrElse settings.SMSProvider.Trim() = "@sms.example" Then
-                        Dim m = "SMS Provider not configured"
-                        Config.LogToFile("SendSMS", m, Nothing)
+                        Config.LogToFile("SendSMS", "SMS Provider not configured", Nothing)
                     End If
 
                     ' MailAddress throws on a malformed address, and the item is then marked
@@ -225,7 +224,7 @@ Public Class Sms
     ''' </summary>
     Public Shared Function IsValidMobileNumber(mobileNumber As String) As Boolean
         Try
-            Dim number = NumberToE164(mobileNumber)
+            NumberToE164(mobileNumber)
             Return True
         Catch ex As Exception
             Return False
