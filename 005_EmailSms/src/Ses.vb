@@ -110,7 +110,7 @@ Public Class Ses
                     ' That holds for both list properties here, but a list of another type would
                     ' fail the cast.
                     If pi.PropertyType.Name.Contains("List") Then
-                        Dim vals As List(Of Recipient) = New List(Of Recipient)(DirectCast(val, List(Of Recipient)))
+                        Dim vals As List(Of Recipient) = DirectCast(val, List(Of Recipient))
                         val = String.Join(" | ", vals.Select(Function(v) v.ToString()))
 
                     End If
