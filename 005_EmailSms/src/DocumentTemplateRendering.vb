@@ -66,8 +66,7 @@ Public Class DocumentTemplateRendering
                     ' inner exception.
                     If interop.MergeError IsNot Nothing Then
                         document.DeleteDocument()
-                        Dim ex As New Exception($"Unable to merge {template.Name}", interop.MergeError)
-                        Throw ex
+                        Throw New Exception($"Unable to merge {template.Name}", interop.MergeError)
                     End If
                 Case Else
                     File.Copy(template.FileName(), document.GetFileName(), True)
