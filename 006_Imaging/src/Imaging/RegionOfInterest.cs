@@ -21,29 +21,25 @@ namespace Imaging.Imaging
 
 		public Point Point1 {
 			get {
-				Point point = new Point(_point1.X, _point1.Y);
-				return point;
+				return new Point(_point1.X, _point1.Y);
 			}
 		}
 
 		public Point Point2 {
 			get {
-				Point point = new Point(_point2.X, _point2.Y);
-				return point;
+				return new Point(_point2.X, _point2.Y);
 			}
 		}
 
 		public Point Point3 {
 			get {
-				Point point = new Point(_point3.X, _point3.Y);
-				return point;
+				return new Point(_point3.X, _point3.Y);
 			}
 		}
 
 		public Point Point4 {
 			get {
-				Point point = new Point(_point4.X, _point4.Y);
-				return point;
+				return new Point(_point4.X, _point4.Y);
 			}
 		}
 
@@ -59,20 +55,18 @@ namespace Imaging.Imaging
 			try {
 				if (bm == null)
 				{
-					functionReturnValue = false;
-					return functionReturnValue;
+					return false;
 				}
 				if (bm.Width < 1 | bm.Height < 1)
 				{
-					functionReturnValue = false;
-					return functionReturnValue;
+					return false;
 				}
 
 				Rectangle r1 = new Rectangle(0, 0, bm.Width, bm.Height);
 				bd = bm.LockBits(r1, System.Drawing.Imaging.ImageLockMode.ReadWrite, bm.PixelFormat);
 				IntPtr ptr = bd.Scan0;
 				int bytes = (int)System.Math.Round(bd.Stride * (bm.Height * 1.0));
-				byte[] rgbValues = new byte[bytes - 1 + 1];
+				byte[] rgbValues = new byte[bytes];
 				int[] Hist = new int[256];
 
 				//find center of the region of interest
@@ -514,8 +508,7 @@ namespace Imaging.Imaging
 			catch (Exception ex) {
 				if (ex.Message.Contains("Index was outside the bounds of the array"))
 				{
-					functionReturnValue = false;
-					return functionReturnValue;
+					return false;
 				}
 				else {
 					functionReturnValue = true;
