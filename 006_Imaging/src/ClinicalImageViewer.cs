@@ -85,9 +85,9 @@ namespace Imaging
                 Process ImageEdit = new Process();
 
                 // Close resources.
-                if (!Information.IsNothing(this.bm))
+                if (this.bm != null)
                     this.bm.Dispose();
-                if (!Information.IsNothing(this.originalBm))
+                if (this.originalBm != null)
                     this.originalBm.Dispose();
                 this.bm = null;
                 this.originalBm = null;
@@ -222,12 +222,12 @@ namespace Imaging
 		{
 			int Index = vueImageContrastBrightness.Find(drImage["ImageID"]);
 			if (Index > -1)
-				vueImageContrastBrightness[Index]["Brightness"] = (object)trkbarBrightness.Value;
+				vueImageContrastBrightness[Index]["Brightness"] = trkbarBrightness.Value;
 			else {
 				DataRow newContrastBrightness = ds.Tables["ImageContrastBrightness"].NewRow();
 				newContrastBrightness["ImageID"] = drImage["ImageID"];
-				newContrastBrightness["Contrast"] = (object)trkbarContrast.Value;
-				newContrastBrightness["Brightness"] = (object)trkbarBrightness.Value;
+				newContrastBrightness["Contrast"] = trkbarContrast.Value;
+				newContrastBrightness["Brightness"] = trkbarBrightness.Value;
 				ds.Tables["ImageContrastBrightness"].Rows.Add(newContrastBrightness);
 			}
 		}
@@ -236,12 +236,12 @@ namespace Imaging
 		{
 			int Index = vueImageContrastBrightness.Find(drImage["ImageID"]);
 			if (Index > -1)
-				vueImageContrastBrightness[Index]["Contrast"] = (object)trkbarContrast.Value;
+				vueImageContrastBrightness[Index]["Contrast"] = trkbarContrast.Value;
 			else {
 				DataRow newContrastBrightness = ds.Tables["ImageContrastBrightness"].NewRow();
 				newContrastBrightness["ImageID"] = drImage["ImageID"];
-				newContrastBrightness["Contrast"] = (object)trkbarContrast.Value;
-				newContrastBrightness["Brightness"] = (object)trkbarBrightness.Value;
+				newContrastBrightness["Contrast"] = trkbarContrast.Value;
+				newContrastBrightness["Brightness"] = trkbarBrightness.Value;
 				ds.Tables["ImageContrastBrightness"].Rows.Add(newContrastBrightness);
 			}
 		}
@@ -259,8 +259,8 @@ namespace Imaging
 					int Index = vueImageContrastBrightness.Find(drImage["ImageID"]);
 					if (Index > -1)
 					{
-						vueImageContrastBrightness[Index]["Brightness"] = (object)0;
-						vueImageContrastBrightness[Index]["Contrast"] = (object)0;
+						vueImageContrastBrightness[Index]["Brightness"] = 0;
+						vueImageContrastBrightness[Index]["Contrast"] = 0;
 
 						RefreshDisplay();
 					}
