@@ -99,16 +99,13 @@ namespace Imaging
         public System.Guid getCurrentImage()
         {
             System.Windows.Forms.CurrencyManager _Currency = (System.Windows.Forms.CurrencyManager)this.BindingContext[ds.Tables["Images"]];
-            System.Guid _ImageID = new System.Guid();
             if (_Currency.Count > 0)
             {
-                _ImageID = (System.Guid)(ds.Tables["Images"].Rows[_Currency.Position]["ImageID"]);
-                return _ImageID;
+                return (System.Guid)(ds.Tables["Images"].Rows[_Currency.Position]["ImageID"]);
             }
             else
             {
-                _ImageID = System.Guid.Empty;
-                return _ImageID;
+                return System.Guid.Empty;
             }
         }
 
@@ -548,8 +545,8 @@ namespace Imaging
                 daImages.FillSchema(ds, System.Data.SchemaType.Source, "Images");
                 System.Data.SqlClient.SqlCommandBuilder objComBuild = new System.Data.SqlClient.SqlCommandBuilder(daImages);
                 float XYRatio = 0.75f;
-                int YRange = checked((int)Math.Round((double)(this.Height * XYRatio)));
-                xOffset = checked((int)Math.Round((double)(this.Width - YRange) / 2.0d));
+                int YRange = checked((int)Math.Round(this.Height * XYRatio));
+                xOffset = checked((int)Math.Round((this.Width - YRange) / 2.0d));
                 System.Data.DataColumn objCol;
                 if (!ds.Tables["Images"].Columns.Contains("Name"))
                 {
