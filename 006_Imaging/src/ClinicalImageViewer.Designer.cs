@@ -145,7 +145,7 @@ namespace Imaging
             {
                 foreach (System.Data.DataRow r in ds.Tables["ImageContrastBrightness"].Select())
                 {
-                    if (Conversions.ToBoolean(Operators.AndObject(Operators.CompareObjectEqual(r["Contrast"], 0, false), Operators.CompareObjectEqual(r["Brightness"], 0, false))))
+                    if ((int)r["Contrast"] == 0 & (int)r["Brightness"] == 0)
                         r.Delete();
                 }
                 daImageContrastBrightness.Update(ds.Tables["ImageContrastBrightness"]);
@@ -209,7 +209,7 @@ namespace Imaging
                 oneImageID = System.Guid.Empty;
                 m_PatientID = PatientID;
                 m_ImageTypeID = ImageTypeID;
-                if (Operators.CompareString(SQLConnectionString, "", false) != 0)
+                if (!string.IsNullOrEmpty(SQLConnectionString))
                 {
                     if (_ImageChanged | ForceRefresh)
                     {
@@ -260,7 +260,7 @@ namespace Imaging
             m_PatientID = PatientID;
             m_ImageTypeID = ImageTypeID;
             m_ImageID = ImageID;
-            if (Operators.CompareString(SQLConnectionString, "", false) != 0)
+            if (!string.IsNullOrEmpty(SQLConnectionString))
             {
                 GetData();
                 daImages.Fill(ds, "Images");
@@ -272,7 +272,7 @@ namespace Imaging
                 _Currency = (System.Windows.Forms.CurrencyManager)this.BindingContext[ds.Tables["Images"]];
                 foreach (System.Data.DataRow _dr in ds.Tables["Images"].Rows)
                 {
-                    if (object.Equals(RuntimeHelpers.GetObjectValue(_dr["ImageID"]), ImageID))
+                    if (object.Equals(_dr["ImageID"], ImageID))
                     {
                         _Currency.Position = CurrPos;
                         break;
@@ -301,7 +301,7 @@ namespace Imaging
             initialOnly = false;
             remaining = false;
             oneImageID = ImageID;
-            if (Operators.CompareString(SQLConnectionString, "", false) != 0)
+            if (!string.IsNullOrEmpty(SQLConnectionString))
             {
                 GetData();
                 daImages.Fill(ds, "Images");
@@ -320,7 +320,7 @@ namespace Imaging
             initialOnly = false;
             remaining = false;
             oneImageID = ImageID;
-            if (Operators.CompareString(SQLConnectionString, "", false) != 0)
+            if (!string.IsNullOrEmpty(SQLConnectionString))
             {
                 GetData();
                 daImages.Fill(ds, "Images");
@@ -342,7 +342,7 @@ namespace Imaging
             m_PatientID = PatientID;
             m_ImageTypeID = ImageTypeID;
             m_ImageID = ImageID;
-            if (Operators.CompareString(SQLConnectionString, "", false) != 0)
+            if (!string.IsNullOrEmpty(SQLConnectionString))
             {
                 GetData();
                 daImages.Fill(ds, "Images");
@@ -364,7 +364,7 @@ namespace Imaging
             remainingimagecount = numberofremainingimages;
             m_PatientID = PatientID;
             m_ImageTypeID = ImageTypeID;
-            if (Operators.CompareString(SQLConnectionString, "", false) != 0)
+            if (!string.IsNullOrEmpty(SQLConnectionString))
             {
                 GetData();
                 daImages.Fill(ds, "Images");
@@ -396,7 +396,7 @@ namespace Imaging
             m_ImageTypeID = ImageTypeID;
             ds.Dispose();
             ds = new System.Data.DataSet();
-            if (Operators.CompareString(SQLConnectionString, "", false) != 0)
+            if (!string.IsNullOrEmpty(SQLConnectionString))
             {
                 GetData();
                 daImages.Fill(ds, "Images");
@@ -427,7 +427,7 @@ namespace Imaging
             m_ImageTypeID = ImageTypeID;
             ds.Dispose();
             ds = new System.Data.DataSet();
-            if (Operators.CompareString(SQLConnectionString, "", false) != 0)
+            if (!string.IsNullOrEmpty(SQLConnectionString))
             {
                 GetData();
                 daImages.Fill(ds, "Images");
@@ -459,8 +459,8 @@ namespace Imaging
             {
                 daSystemSettings = new System.Data.SqlClient.SqlDataAdapter("SELECT DataStoragePath FROM SystemSettings", conSLDB);
                 daSystemSettings.Fill(ds, "SystemSettings");
-                ImageDirectory = Conversions.ToString(Operators.ConcatenateObject(ds.Tables["SystemSettings"].Rows[0]["DataStoragePath"], @"\Images\"));
-                DICOMDirectory = Conversions.ToString(Operators.ConcatenateObject(ds.Tables["SystemSettings"].Rows[0]["DataStoragePath"], @"\DICOM\"));
+                ImageDirectory = ds.Tables["SystemSettings"].Rows[0]["DataStoragePath"] + @"\Images\";
+                DICOMDirectory = ds.Tables["SystemSettings"].Rows[0]["DataStoragePath"] + @"\DICOM\";
             }
 
             if (dsLocal.Tables["ImageEditing"] is null)
@@ -625,9 +625,9 @@ namespace Imaging
             int i;
             foreach (System.Data.DataRow objDataRow in ds.Tables["Images"].Rows)
             {
-                i = objImageTypes.Find(RuntimeHelpers.GetObjectValue(objDataRow["ImageTypeID"]));
+                i = objImageTypes.Find(objDataRow["ImageTypeID"]);
                 if (i > -1)
-                    objDataRow["Name"] = RuntimeHelpers.GetObjectValue(objImageTypes[i]["Name"]);
+                    objDataRow["Name"] = objImageTypes[i]["Name"];
                 else
                 {
                     objDataRow["Name"] = string.Empty;
