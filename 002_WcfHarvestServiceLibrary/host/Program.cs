@@ -25,5 +25,7 @@ static class Program
         host.Close();
         // On a thread of its own: Mono's ServiceHost leaves this one a finished TransactionScope, which fails every SqlConnection.Open.
         System.Threading.Tasks.Task.Run(() => Udp.clsUDP.SharedUdp.Close()).Wait();
+        // Mono now and then waits on a finished thread pool thread after Main returns, so the process ends here.
+        Environment.Exit(0);
     }
 }
