@@ -98,6 +98,7 @@ Public Class DocumentTemplateRendering
                 .PatientId = PatientId
                 .PractitionerId = PractitionerId
                 .UserId = UserId
+                .Print = PrintOut
                 .ImagesRequired = documentTemplates.Any(Function(dt) dt.Images)
                 .CreateMergeFiles()
             End With

@@ -126,6 +126,19 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub RenderFromTemplatesIds_PrintsEachMergedDocumentOnlyWithPrintOut()
+        Dim note = NewTemplate("Note", ".docx"), leaflet = NewTemplate("Leaflet", ".txt")
+        WriteDocx(note.FileName(), Text("Note"))
+        File.WriteAllText(leaflet.FileName(), "x")
+        For Each withPrintOut In {True, False}
+            Dim printed = Word._Document.Printed
+            Dim docs = New DocumentTemplateRendering With {.PatientId = NewPatient("Fay", "Hu").PatientID, .PrintOut = withPrintOut}.
+                RenderFromTemplatesIds({note.DocumentTemplateID, leaflet.DocumentTemplateID}.ToList())
+            Assert.Equal((2, If(withPrintOut, 1, 0)), (docs.Count, Word._Document.Printed - printed))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub RenderFromTemplatesIds_EmbedsEveryLinkedFloatingPicture()
         Dim p = NewPatient("Eve", "Ito"), t = NewTemplate("Plan", ".docx"), pic = Path.Combine(Services.Data, "dot.png")
         Using b As New Bitmap(8, 6)

@@ -4,7 +4,7 @@
 // w:fldChar/w:instrText, top-level fields in one paragraph; switches are ignored) from a tab-delimited data file (header line, then one
 // record a line) into a new document, one copy of the body for each record; Fields.Update turns INCLUDEPICTURE fields into linked pictures;
 // AddPicture puts a real picture (media part, relationship, DrawingML) into the document; SaveAs writes the .docx. There is no printer:
-// PrintOut does nothing.
+// PrintOut only counts the documents sent to it.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -78,7 +78,8 @@ namespace Microsoft.Office.Interop.Word
         public Shapes Shapes => new Shapes(this);
         public InlineShapes InlineShapes => new InlineShapes(this);
         public void Close([Optional] ref object SaveChanges) => App.Open.Remove((Document)this);
-        public void PrintOut([Optional] ref object Background) { }
+        public static int Printed; // documents sent to PrintOut
+        public void PrintOut([Optional] ref object Background) => System.Threading.Interlocked.Increment(ref Printed);
 
         public void SaveAs(ref object FileName)
         {
